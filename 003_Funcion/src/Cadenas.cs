@@ -1,0 +1,7 @@
+namespace Funcion
+{
+    // String helpers of the Funcion library; its callers only create it.
+    public class Cadenas
+    {
+    }
+}
