@@ -77,6 +77,7 @@ Public Class CierreCaja
                 importe = dtSaldo.Rows(i)("Importe")
                 importe = importe.Replace(".", "")
                 importe = importe.Replace(",", ".")
+                moneda = dtSaldo.Rows(i)("CodMoneda")
 
                 sql = ""
                 ' The opening balance is the PRIORIDAD = 1 income for this payment method,
@@ -106,7 +107,7 @@ Public Class CierreCaja
             ' Clearing drops the closing parameters, but cmd still carries the connection and
             ' transaction when it is passed to the audit.
             cmd.Parameters.Clear()
-            ' cotizacion1, cotizacion2 and importe hold the values of the last dtSaldo row
+            ' moneda, cotizacion1, cotizacion2 and importe hold the values of the last dtSaldo row
             ' processed, and dtSaldo.Rows.Count records how many balances were written.
             auditoria.InsertarMovimiento("Cierre de Caja", sentFuncion.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "CODSUCURSAL", codsucursal, codEmpresa),
                                     "", " Cierre Nro.: " & Maximo, sentFuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", moneda, codEmpresa),
@@ -182,6 +183,7 @@ Public Class CierreCaja
                 importe = dtSaldo.Rows(i)("Importe")
                 importe = importe.Replace(".", "")
                 importe = importe.Replace(",", ".")
+                moneda = dtSaldo.Rows(i)("CodMoneda")
 
                 sql = ""
                 ' Here the opening balance is the sum of all PRIORIDAD = 1 incomes for the method,
