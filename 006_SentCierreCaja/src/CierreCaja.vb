@@ -219,6 +219,7 @@ Public Class CierreCaja
                         Importe_DG = dtBilletes.Rows(idx)("importe")
                         Importe_DG = Importe_DG.Replace(".", "")
                         Importe_DG = Importe_DG.Replace(",", ".")
+                        AsignarParametro(cmd, "@IMPORTE_DG", Importe_DG)
 
                         sql = ""
                         ' The breakdown code is MAX + 1 of DESGLOSEBILLETE, worked out inside the
@@ -230,7 +231,7 @@ Public Class CierreCaja
                                 " VALUES(@CODDESGLOSE, @CODMONEDA, @CODFORCOBRO, " & codEmpresa & ", " & vbCrLf &
                                 " " & codUsuario & ", GETDATE()," & Maximo & ") " & vbCrLf &
                                 " INSERT INTO DESGLOSEBILLETEDETALLE (CODDESGLOSE, CODMONEDA, IMPORTE) " & vbCrLf &
-                                " VALUES(@CODDESGLOSE, @CODMONEDA, @IMPORTE ) " & vbCrLf &
+                                " VALUES(@CODDESGLOSE, @CODMONEDA, @IMPORTE_DG ) " & vbCrLf &
                                 " SELECT @CODDESGLOSE  AS CODDESGLOSE "
                         cmd.CommandText = sql
                         dr = cmd.ExecuteReader()

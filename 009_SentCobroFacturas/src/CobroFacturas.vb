@@ -151,7 +151,7 @@ Public Class CobroFacturas
                 strImporte = strImporte.Replace(",", ".")
                 ' This is the sum of all payment lines, reported to the audit entry. It is not
                 ' checked against the invoices.
-                totalformacobro = totalformacobro + CDec(strImporte)
+                totalformacobro = totalformacobro + ValorNumerico(strImporte)
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@CODFORMACOBRO", dtFormaCobro.Rows(i).Item("Linea"))
                 cmd.Parameters.AddWithValue("@CODFORCOBRO", dtFormaCobro.Rows(i).Item("CodForCobro"))
@@ -308,12 +308,12 @@ Public Class CobroFacturas
                     ' example, an amount of 110000 with Comision 3, Ivacomision 10, Renta 1 and
                     ' IvaRenta 30 gives vComproc 3300, vIvaCom 330, RetRenta 1100, RetIva
                     ' round(10000 * 30 / 100) = 3000, montoneto 7730 and montoacreditar 102270.
-                    vComproc = Math.Round(strImporte * Comision / 100)
+                    vComproc = Math.Round(ValorNumerico(strImporte) * Comision / 100)
                     vIvaCom = Math.Round(vComproc * Ivacomision / 100)
-                    RetRenta = Math.Round(strImporte * Renta / 100)
-                    RetIva = Math.Round(Math.Round(strImporte / 11) * IvaRenta / 100)
+                    RetRenta = Math.Round(ValorNumerico(strImporte) * Renta / 100)
+                    RetIva = Math.Round(Math.Round(ValorNumerico(strImporte) / 11) * IvaRenta / 100)
                     montoneto = Math.Round(vComproc + vIvaCom + RetRenta + RetIva)
-                    montoacreditar = strImporte - montoneto
+                    montoacreditar = ValorNumerico(strImporte) - montoneto
 
                     ' The MONTONETO column receives montoacreditar, the gross minus all
                     ' deductions, not montoneto. CODCREDITO and FECHACREDITO are NULL because no
@@ -374,7 +374,7 @@ Public Class CobroFacturas
                     RetRenta = 0
                     RetIva = 0
                     montoneto = vComproc + vIvaCom + RetRenta + RetIva
-                    montoacreditar = strImporte - montoneto
+                    montoacreditar = ValorNumerico(strImporte) - montoneto
 
                     sql = "INSERT INTO CAJATARJETABANCO(CODCAJATARJETABANCO, CODCREDITO, FECHAMOVIMIENTO, FECHAACREDITACION, NUMBOLETA, IMPORTEBRUTO, COMPROCESADOR, " &
                      "IVACOMISION, RETRENTA, RETIVA, MONTONETO, FECHACREDITO, TIPO, CODUSUARIO, CODEMPRESA, FECGRA, CODINGRESO) VALUES(" & codcajatarjeta &
@@ -527,7 +527,7 @@ Public Class CobroFacturas
                 strImporte = dtformacobro.Rows(i).Item("ImporteFormaCobro")
                 strImporte = strImporte.Replace(".", "")
                 strImporte = strImporte.Replace(",", ".")
-                importeTotalCobrado = importeTotalCobrado + CDec(strImporte)
+                importeTotalCobrado = importeTotalCobrado + ValorNumerico(strImporte)
             Next
 
             sql = ""
