@@ -56,13 +56,13 @@ Public Class DesglosePruebas
         Dim campos As String = "CODVENTA, NUMVENTA, CODCOMPROBANTE, CODCLIENTE, CODMONEDA, TOTALEXENTA, TOTALGRAVADA, TOTALIVA, TOTALDESCUENTO, MODALIDADPAGO, ESTADO, CODEMPRESA"
         Dim v1 As Long = Bd.Alta("VENTAS", campos, "001-1", comp, cliente, c.Moneda, 100, 1000, 100, 50, 1, 0, c.Emp)
         Dim v2 As Long = Bd.Alta("VENTAS", campos, "001-2", comp, cliente, c.Moneda, 0, 500, 50, 0, 1, 0, c.Emp)
-        Bd.Tabla("INSERT INTO DETPC(CODEMPRESA, CODSUCURSAL, IP, CODCOMPROBANTE, ULTIMO) VALUES(@p0, @p1, '10.0.0.9', @p2, 0)", c.Emp, c.Sucursal, comp)
+        Bd.Tabla("INSERT INTO DETPC(CODEMPRESA, CODSUCURSAL, IP, CODCOMPROBANTE, ULTIMO) VALUES(@p0, @p1, '127.0.2.9', @p2, 0)", c.Emp, c.Sucursal, comp)
         Return {chofer, empaq, comp, v1, v2}
     End Function
 
     Private Shared Function Registrar(ByVal c As Caja, ByVal ids As Long()) As Long
         Dim detalles As DataTable = Bd.Filas("codventa", {ids(3)}, {ids(4)})
-        Return New SentDesglose.SentDesglose().InsertarEnvio(New Date(2026, 12, 15), "15", ids(0), ids(1), 3, c.Emp, CInt(c.Sucursal), CInt(ids(2)), detalles, "5000", "10.0.0.9")
+        Return New SentDesglose.SentDesglose().InsertarEnvio(New Date(2026, 12, 15), "15", ids(0), ids(1), 3, c.Emp, CInt(c.Sucursal), CInt(ids(2)), detalles, "5000", "127.0.2.9")
     End Function
 
     <Fact>
@@ -102,7 +102,7 @@ Public Class DesglosePruebas
         Dim c As New Caja
         Dim ids As Long() = Envio(c)
         Dim cod As Long = Registrar(c, ids)
-        Assert.True(New SentDesglose.SentDesglose().EliminarEnv(Date.Today, CStr(cod), "15", ids(0), ids(1), 3, c.Emp, CInt(c.Sucursal), CInt(ids(2)), Bd.Filas("codventa", {ids(3)}, {ids(4)}), "10.0.0.9"))
+        Assert.True(New SentDesglose.SentDesglose().EliminarEnv(Date.Today, CStr(cod), "15", ids(0), ids(1), 3, c.Emp, CInt(c.Sucursal), CInt(ids(2)), Bd.Filas("codventa", {ids(3)}, {ids(4)}), "127.0.2.9"))
         Assert.Equal(0, Bd.Cuenta("ENVIOS WHERE CODENVIO = @p0", cod))
         Assert.Equal(0, Bd.Cuenta("ENVIOSDETALLE WHERE CODENVIO = @p0", cod))
         Assert.Equal(1, Bd.Cuenta("AUDITORIAMOVIMIENTO WHERE FORMULARIO = 'Envios' AND ELIMINAR = 1 AND CANTIDAD = '2' AND CODEMPRESA = @p0", c.Emp))

@@ -4,7 +4,7 @@ Public Class RangoPruebas
 
     Private ReadOnly c As New Caja
     Private ReadOnly comp As Long = Bd.Alta("TIPOCOMPROBANTE", "CODCOMPROBANTE, NUMTIPOCOMPRO, DESCOMPROBANTE, CODEMPRESA", "FC", "Factura", c.Emp)
-    Private ReadOnly ip As String = "10.1.1." & comp
+    Private ReadOnly ip As String = "127.1.1." & comp
 
     Private Function Insertar(ByVal r As SentRangoComprobanteDetalle.SentRangoComprobanteDetalle, ByVal validez As String) As Boolean
         Return r.Insertar(c.Emp, c.Sucursal, ip, comp, 100, 200, 150, "Epson", 3, "12345678", validez)

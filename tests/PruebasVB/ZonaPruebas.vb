@@ -47,13 +47,13 @@ Public Class ZonaPruebas
         Dim z As New Zona
         Assert.True(z.Insertar("A", "Zona A", depto, 3, emp))
         Assert.True(z.Insertar("B", "Zona B", depto + 1000, 3, emp))
-        Dim codigos As DataTable = z.DsRecorrerCodigo(emp)
-        Assert.Equal(2, codigos.Rows.Count)
-        Dim desc As DataTable = z.DsRecorrerDescripcion(CLng(codigos.Rows(0)("CODZONA")))
+        Dim codigos As Long() = z.DsRecorrerCodigo(emp).Rows.Cast(Of DataRow).Select(Function(r) CLng(r("CODZONA"))).OrderBy(Function(x) x).ToArray()
+        Assert.Equal(2, codigos.Length)
+        Dim desc As DataTable = z.DsRecorrerDescripcion(codigos(0))
         Assert.Equal("Zona A", desc.Rows(0)("DESZONA"))
         Assert.Equal("Central", desc.Rows(0)("DESCIUDAD"))
         ' a zone whose department does not exist returns no row (INNER JOIN)
-        Assert.Equal(0, z.DsRecorrerDescripcion(CLng(codigos.Rows(1)("CODZONA"))).Rows.Count)
+        Assert.Equal(0, z.DsRecorrerDescripcion(codigos(1)).Rows.Count)
     End Sub
 
     <Fact>
