@@ -85,6 +85,10 @@ Public Class Caja
         Bd.Preparar()
     End Sub
 
+    Public Function Billete(ByVal numero As String, ByVal descripcion As String, ByVal importe As Decimal) As Long
+        Return Bd.Alta("BILLETES", "CODBILLETE, NUMBILLETE, DESBILLETE, IMPORTE, CODEMPRESA", numero, descripcion, importe, Emp)
+    End Function
+
     Private Shared Function Contado() As Long
         If Bd.Cuenta("TIPOFORMACOBRO WHERE CODFORCOBRO = 1") = 0 Then Bd.Tabla("INSERT INTO TIPOFORMACOBRO(CODFORCOBRO, NUMFORCOBRO, DESFORCOBRO) VALUES(1, '1', 'Contado')")
         Return 1

@@ -30,8 +30,8 @@ Public Class CierrePruebas
     <Fact>
     Public Sub C2_CerrarConDesgloseDeBilletes()
         Dim c As New Caja
-        Dim b1 As Long = Bd.Alta("BILLETES", "CODBILLETE, NUMBILLETE, DESBILLETE, IMPORTE, CODEMPRESA", "50M", "Cincuenta mil", 50000, c.Emp)
-        Dim b2 As Long = Bd.Alta("BILLETES", "CODBILLETE, NUMBILLETE, DESBILLETE, IMPORTE, CODEMPRESA", "10M", "Diez mil", 10000, c.Emp)
+        Dim b1 As Long = c.Billete("50M", "Cincuenta mil", 50000)
+        Dim b2 As Long = c.Billete("10M", "Diez mil", 10000)
         Dim billetes As DataTable = Bd.Filas("importe, VALOR, CODBILLETE, CANTIDAD", {"270.000", "50.000", b1, 5}, {"270.000", "10.000", b2, 2})
         Assert.True(New CierreCaja().RealizarCierreBillete(c.NumCaja, 1, 3, c.Emp, "15/12/2026", Saldos(c, c.Efectivo), c.Sucursal, billetes))
         Dim cierre As Object = Bd.Valor("SELECT NUMCIERRE FROM CAJACIERRE WHERE NUMCAJA = @p0", c.NumCaja)

@@ -23,7 +23,7 @@ Public Class CreditosPruebas
         Dim d As Long() = Deposito(c)
         Dim fila As DataRow = Bd.Tabla("SELECT NUMDEPOSITO, FECHA, FECHAVENTA, IMPORTE, EFECTIVO FROM CREDITOS WHERE CODCREDITO = @p0", d(1)).Rows(0)
         Assert.Equal({"77", "15/12/2026", "True", "1000,00", "500,00"}, {CStr(fila(0)), CDate(fila(1)).ToString("dd/MM/yyyy"), CStr(IsDBNull(fila(2))), CStr(fila(3)), CStr(fila(4))})
-        Dim billete As Long = Bd.Alta("BILLETES", "CODBILLETE, NUMBILLETE, DESBILLETE, IMPORTE, CODEMPRESA", "50M", "Cincuenta mil", 50000, c.Emp)
+        Dim billete As Long = c.Billete("50M", "Cincuenta mil", 50000)
         Modificar(c, d, Bd.Filas("CODBANCO, NUMCHEQUE", {d(0), "111"}, {d(0), "222"}), Bd.Filas("CODDESGLOSE, CODBILLETE, CANTIDAD, VALOR", {0, billete, 15, "50.000"}))
         fila = Bd.Tabla("SELECT NUMDEPOSITO, FECHAVENTA, IMPORTE, DETALLE FROM CREDITOS WHERE CODCREDITO = @p0", d(1)).Rows(0)
         Assert.Equal("78", fila("NUMDEPOSITO"))
@@ -47,7 +47,7 @@ Public Class CreditosPruebas
     Public Sub K1_SinBilletesSeBorraElDesgloseAnterior()
         Dim c As New Caja
         Dim d As Long() = Deposito(c)
-        Dim billete As Long = Bd.Alta("BILLETES", "CODBILLETE, NUMBILLETE, DESBILLETE, IMPORTE, CODEMPRESA", "1M", "Mil", 1000, c.Emp)
+        Dim billete As Long = c.Billete("1M", "Mil", 1000)
         Modificar(c, d, Bd.Filas("CODBANCO"), Bd.Filas("CODDESGLOSE, CODBILLETE, CANTIDAD, VALOR", {0, billete, 3, "1.000"}))
         Dim desglose As Object = Bd.Valor("SELECT CODDESGLOSE FROM DESGLOSEBILLETE WHERE CODCREDITO = @p0", d(1))
         ' an existing breakdown is replaced, not duplicated
@@ -130,8 +130,8 @@ Public Class CreditosPruebas
     Public Sub K6_BilletesDeUnDeposito()
         Dim c As New Caja
         Dim d As Long() = Deposito(c)
-        Dim b1 As Long = Bd.Alta("BILLETES", "CODBILLETE, NUMBILLETE, DESBILLETE, IMPORTE, CODEMPRESA", "50M", "Cincuenta mil", 50000, c.Emp)
-        Dim b2 As Long = Bd.Alta("BILLETES", "CODBILLETE, NUMBILLETE, DESBILLETE, IMPORTE, CODEMPRESA", "10M", "Diez mil", 10000, c.Emp)
+        Dim b1 As Long = c.Billete("50M", "Cincuenta mil", 50000)
+        Dim b2 As Long = c.Billete("10M", "Diez mil", 10000)
         Modificar(c, d, Bd.Filas("CODBANCO"), Bd.Filas("CODDESGLOSE, CODBILLETE, CANTIDAD, VALOR", {0, b2, 3, "10.000"}, {0, b1, 2, "50.000"}))
         Dim dt As DataTable = New SentCreditos.SentCreditos().DsRecorrerBilletes(d(1))
         Assert.Equal({"Cincuenta mil 2 100000", "Diez mil 3 30000"}, dt.Rows.Cast(Of DataRow).Select(Function(r) r("BILLETE") & " " & r("CANTIDAD") & " " & CDec(r("IMPORTE")).ToString("0")).ToArray())

@@ -132,8 +132,8 @@ Public Class DesglosePruebas
     <Fact>
     Public Sub D7_DesgloseDeUnCierre()
         Dim c As New Caja
-        Dim b1 As Long = Bd.Alta("BILLETES", "CODBILLETE, NUMBILLETE, DESBILLETE, IMPORTE, CODEMPRESA", "50M", "Cincuenta mil", 50000, c.Emp)
-        Dim b2 As Long = Bd.Alta("BILLETES", "CODBILLETE, NUMBILLETE, DESBILLETE, IMPORTE, CODEMPRESA", "10M", "Diez mil", 10000, c.Emp)
+        Dim b1 As Long = c.Billete("50M", "Cincuenta mil", 50000)
+        Dim b2 As Long = c.Billete("10M", "Diez mil", 10000)
         Dim cierre As Long = Bd.Alta("CAJACIERRE", "NUMCIERRE, NUMCAJA, CODEMPRESA", c.NumCaja, c.Emp)
         Dim desglose As Long = Bd.Alta("DESGLOSEBILLETE", "CODDESGLOSE, NUMCIERRE, CODEMPRESA", cierre, c.Emp)
         Bd.Tabla("INSERT INTO DESGLOSEBILLETEDET(CODDESGLOSE, CODMONEDA, CODBILLETE, CANTIDAD, IMPORTE) VALUES(@p0, @p1, @p2, 5, 50000), (@p0, @p1, @p3, 2, 10000), (@p0, 999, @p3, 1, 10000)", desglose, c.Moneda, b1, b2)
