@@ -180,11 +180,6 @@ sealed class Session
                 byte[] data = max == 0xFFFF ? Plp(r) : ReadShortLen(r);
                 return data == null ? null : unicode ? Encoding.Unicode.GetString(data) : Encoding.Latin1.GetString(data);
             }
-            case 0xA5 or 0xAD:
-            {
-                int max = r.UShort();
-                return max == 0xFFFF ? Plp(r) : ReadShortLen(r);
-            }
             case 0x63 or 0x23:
             {
                 r.Int(); r.Bytes(5);
@@ -197,7 +192,7 @@ sealed class Session
             case 0x34: return (short)r.UShort();
             case 0x38: return r.Int();
             case 0x7F: return r.Long();
-            case 0x26 or 0x6D or 0x68 or 0x6E or 0x6F or 0x24:
+            case 0x26 or 0x6D or 0x68 or 0x6F:
             {
                 r.Byte();
                 int len = r.Byte();
@@ -211,11 +206,8 @@ sealed class Session
                     (0x6D, 4) => BitConverter.ToSingle(r.Bytes(4)),
                     (0x6D, 8) => BitConverter.ToDouble(r.Bytes(8)),
                     (0x68, _) => r.Byte() != 0,
-                    (0x6E, 4) => r.Int() / 10000m,
-                    (0x6E, 8) => (((long)r.Int() << 32) | r.UInt()) / 10000m,
                     (0x6F, 4) => new DateTime(1900, 1, 1).AddDays(r.UShort()).AddMinutes(r.UShort()),
                     (0x6F, 8) => new DateTime(1900, 1, 1).AddDays(r.Int()).AddTicks((long)Math.Round(r.UInt() * (TimeSpan.TicksPerSecond / 300.0))),
-                    (0x24, 16) => new Guid(r.Bytes(16)),
                     _ => throw new NotSupportedException($"type 0x{type:X2} length {len}"),
                 };
             }
@@ -232,28 +224,10 @@ sealed class Session
                 var d = decimal.Parse(text, System.Globalization.CultureInfo.InvariantCulture);
                 return positive ? d : -d;
             }
-            case 0x28:
-            {
-                int len = r.Byte();
-                return len == 0 ? null : new DateTime(1, 1, 1).AddDays(Date3(r));
-            }
-            case 0x2A:
-            {
-                int scale = r.Byte();
-                int len = r.Byte();
-                if (len == 0) return null;
-                var tb = r.Bytes(len - 3);
-                long time = 0;
-                for (int i = tb.Length - 1; i >= 0; i--) time = (time << 8) | tb[i];
-                for (int i = scale; i < 7; i++) time *= 10;
-                return new DateTime(1, 1, 1).AddDays(Date3(r)).AddTicks(time);
-            }
             default:
                 throw new NotSupportedException($"parameter type 0x{type:X2}");
         }
     }
-
-    static int Date3(PayloadReader r) { var b = r.Bytes(3); return b[0] | (b[1] << 8) | (b[2] << 16); }
 
     static byte[] ReadShortLen(PayloadReader r)
     {

@@ -165,14 +165,8 @@ static class Translator
         {
             SqlDataTypeOption.Numeric or SqlDataTypeOption.Decimal => $"numeric({P(0, "18")},{P(1, "0")})",
             SqlDataTypeOption.Int => "integer",
-            SqlDataTypeOption.BigInt => "bigint",
-            SqlDataTypeOption.SmallInt or SqlDataTypeOption.TinyInt => "smallint",
-            SqlDataTypeOption.DateTime or SqlDataTypeOption.SmallDateTime or SqlDataTypeOption.DateTime2 => "timestamp",
-            SqlDataTypeOption.Date => "date",
-            SqlDataTypeOption.Char or SqlDataTypeOption.VarChar or SqlDataTypeOption.NChar or SqlDataTypeOption.NVarChar
-                or SqlDataTypeOption.Text or SqlDataTypeOption.NText => "varchar",
-            SqlDataTypeOption.Float => "double precision",
-            SqlDataTypeOption.Real => "real",
+            SqlDataTypeOption.DateTime => "timestamp",
+            SqlDataTypeOption.Char or SqlDataTypeOption.VarChar or SqlDataTypeOption.NChar or SqlDataTypeOption.NVarChar => "varchar",
             _ => null,
         };
     }
@@ -308,10 +302,6 @@ static class Translator
             case DateTime d:
                 string q = "'" + d.ToString("yyyy-MM-dd HH:mm:ss.fff", Inv) + "'";
                 return typedDate ? q + "::timestamp" : q;
-            case byte[] bytes:
-                return "'\\x" + System.Convert.ToHexString(bytes) + "'::bytea";
-            case Guid g:
-                return "'" + g + "'";
             case double or float:
                 string r = ((IFormattable)x).ToString("R", Inv);
                 return r.StartsWith('-') ? "(" + r + ")" : r;
