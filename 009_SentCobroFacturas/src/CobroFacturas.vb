@@ -347,11 +347,11 @@ Public Class CobroFacturas
                         ' NUMCEDULA receives the four-character text 'NULL', not a database null.
                         ' EFECTIVO is always 0, and CODMONEDA comes from the receipt header rather
                         ' than the payment line.
-                        sql = sql & "@FECHA, " & "'NULL', " & 0 & ", @IMPORTE, " &
+                        sql = sql & "@FECHA, " & "'NULL', @IMPORTE, " & 0 & ", " &
                               " @COTIZACION1, @COTIZACION2, " & codUsuario & " ," &
                               codEmpresa & ", GETDATE (), " & Mcodbanco & ", '')"
                     Else
-                        sql = sql & "NULL, " & "'NULL', " & 0 & ", @IMPORTE, " &
+                        sql = sql & "NULL, " & "'NULL', @IMPORTE, " & 0 & ", " &
                              " @COTIZACION1, @COTIZACION2, " & codUsuario & " ," &
                              codEmpresa & ", GETDATE (), " & Mcodbanco & ", '')"
 
@@ -492,14 +492,13 @@ Public Class CobroFacturas
         cmd.Transaction = myTrans
 
         Try
-            Dim cont As Short = 0
-            Dim nrocredito As String
-
-
-            ' This reads CODCREDITO from CAJATARJETABANCO for this receipt, so it has to run
-            ' before those rows are deleted further down.
-            nrocredito = funciones.Descripcion_Tabla("CODCREDITO", "CAJATARJETABANCO",
-                                                    "CODINGRESO", codIngreso, codempresa)
+            ' The receipt's credits are the CODCREDITO values of its CAJATARJETABANCO rows (NULL on
+            ' type 1 cards), so they are read before those rows are deleted further down.
+            Dim creditosIngreso As New DataTable
+            cmd.Parameters.AddWithValue("@CODINGRESO", codIngreso)
+            cmd.CommandText = "SELECT CODCREDITO FROM CAJATARJETABANCO WHERE CODINGRESO = @CODINGRESO AND CODCREDITO IS NOT NULL"
+            creditosIngreso.Load(cmd.ExecuteReader())
+            cmd.Parameters.Clear()
 
             ' The rates are only converted to invariant text for the audit entry; they are not
             ' written anywhere else.
@@ -556,21 +555,14 @@ Public Class CobroFacturas
             cmd.ExecuteNonQuery()
 
             ' eliminar los creditos en base al ingreso
-            For i As Integer = 0 To dtTarjeta.Rows.Count - 1
-
-                If cont = 0 Then
-                    nrocredito = nrocredito
-                Else
-                    nrocredito = nrocredito + 1
-
-                End If
-
+            For Each credito As DataRow In creditosIngreso.Rows
+                cmd.Parameters.AddWithValue("@CODCREDITO", credito("CODCREDITO"))
                 sql = ""
                 sql = "DELETE FROM CREDITOS " &
-                      "WHERE CODCREDITO = " & nrocredito & " "
-                cont = 1
+                      "WHERE CODCREDITO = @CODCREDITO"
                 cmd.CommandText = sql
                 cmd.ExecuteNonQuery()
+                cmd.Parameters.Clear()
             Next
 
             sql = ""

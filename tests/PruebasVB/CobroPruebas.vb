@@ -72,8 +72,8 @@ Public Class CobroPruebas
         Assert.True(IsDBNull(banco.Rows(0)("CODCREDITO")))
         ' other types: no fees, and a bank credit of the whole amount
         Assert.Equal({CDec(baseBanco + 2), CDec(baseCredito + 2), 0D, 20000D}, {banco.Rows(1)(0), banco.Rows(1)(1), banco.Rows(1)(2), banco.Rows(1)(6)})
-        Dim credito As DataRow = Bd.Tabla("SELECT CODTIPOCREDITO, NUMDEPOSITO, NUMCEDULA, IMPORTE + EFECTIVO, CODBANCO, NUMCUENTA FROM CREDITOS WHERE CODCREDITO = @p0", baseCredito + 2).Rows(0)
-        Assert.Equal({"5", "5222", "NULL", "20000,00", CStr(r.Banco), "CTA-1"}, credito.ItemArray.Select(Function(x) CStr(x)).ToArray())
+        Dim credito As DataRow = Bd.Tabla("SELECT CODTIPOCREDITO, NUMDEPOSITO, NUMCEDULA, IMPORTE, EFECTIVO, CODBANCO, NUMCUENTA FROM CREDITOS WHERE CODCREDITO = @p0", baseCredito + 2).Rows(0)
+        Assert.Equal({"5", "5222", "NULL", "20000,00", "0,00", CStr(r.Banco), "CTA-1"}, credito.ItemArray.Select(Function(x) CStr(x)).ToArray())
 
         Assert.Equal(CDec(r.NotaCredito), CDec(Bd.Valor("SELECT CODCOMPROBANTE FROM CAJANOTACREDITO WHERE CODINGRESO = @p0", cod)))
         Dim audit As DataRow = Bd.Tabla("SELECT DESCRIPCION2, NUMERO, OBSERVACION, IMPORTE, CANTIDAD FROM AUDITORIAMOVIMIENTO WHERE FORMULARIO = 'Caja - Cobro Factura Contado' AND CODEMPRESA = @p0", r.C.Emp).Rows(0)
@@ -83,14 +83,16 @@ Public Class CobroPruebas
     <Fact>
     Public Sub R2_EliminarCobro()
         Dim r As New Cobro
-        Dim tarjetas As DataTable = Bd.Filas("Linea, Numero, CodTarjeta, TIPO", {4, "5222", r.Tarjeta2, 2})
-        Dim cod As Long = r.Insertar(tarjetas)
-        Dim credito As Object = Bd.Valor("SELECT CODCREDITO FROM CAJATARJETABANCO WHERE CODINGRESO = @p0", cod)
-        Assert.True(New CobroFacturas().Eliminar(cod, r.Facturas, r.Formas, CStr(r.C.Moneda), "1", "1", CStr(r.C.NumCaja), r.Fecha, CStr(r.C.Sucursal), "3", CStr(r.C.Emp), tarjetas))
+        ' a deposit recorded before the receipt, whose cards are a type 1 card and then another type
+        Dim deposito As Long = Bd.Alta("CREDITOS", "CODCREDITO, CODEMPRESA", r.C.Emp)
+        Dim cod As Long = r.Insertar(r.Tarjetas)
+        Dim credito As Object = Bd.Valor("SELECT MAX(CODCREDITO) FROM CAJATARJETABANCO WHERE CODINGRESO = @p0", cod)
+        Assert.True(New CobroFacturas().Eliminar(cod, r.Facturas, r.Formas, CStr(r.C.Moneda), "1", "1", CStr(r.C.NumCaja), r.Fecha, CStr(r.C.Sucursal), "3", CStr(r.C.Emp), r.Tarjetas))
         For Each tabla As String In {"CAJAINGRESOS", "CAJAFACTURASCOBRADAS", "CAJAFORMACOBRO", "CAJACHEQUESRECIBIDOS", "CAJATARJETAS", "CAJATARJETABANCO", "CAJANOTACREDITO"}
             Assert.Equal(0, Bd.Cuenta(tabla & " WHERE CODINGRESO = @p0", cod))
         Next
         Assert.Equal(0, Bd.Cuenta("CREDITOS WHERE CODCREDITO = @p0", credito))
+        Assert.Equal(1, Bd.Cuenta("CREDITOS WHERE CODCREDITO = @p0", deposito))
         Dim audit As DataRow = Bd.Tabla("SELECT IMPORTE, ELIMINAR FROM AUDITORIAMOVIMIENTO WHERE CODEMPRESA = @p0 ORDER BY CODAUDITORIA DESC", r.C.Emp).Rows(0)
         Assert.Equal("1429568,00", audit("IMPORTE"))
         Assert.Equal(1, audit("ELIMINAR"))
