@@ -34,6 +34,41 @@ sealed class SqlError : Exception
     public SqlError(string message) : base(message) { }
 }
 
+/// SQL Server reads an empty text as 1900-01-01 where it is written into or compared with a DATETIME
+/// column, as a literal or as a text parameter: such a token becomes '1900-01-01' before it is emitted.
+sealed class EmptyDates(NpgsqlConnection pg, Dictionary<string, Variable> vars) : TSqlFragmentVisitor
+{
+    HashSet<string> dateColumns;
+
+    void Pair(ScalarExpression column, ScalarExpression value)
+    {
+        if (column is not ColumnReferenceExpression { MultiPartIdentifier: { } id } || value.FirstTokenIndex != value.LastTokenIndex) return;
+        if (!(value is StringLiteral { Value: "" } || value is VariableReference r && vars.TryGetValue(r.Name, out var v) && v.Value is "")) return;
+        if (dateColumns == null)
+        {
+            dateColumns = new(StringComparer.OrdinalIgnoreCase);
+            using var cmd = new NpgsqlCommand("SELECT column_name FROM information_schema.columns WHERE table_schema = current_schema() AND data_type LIKE 'timestamp%'", pg);
+            using var reader = cmd.ExecuteReader();
+            while (reader.Read()) dateColumns.Add(reader.GetString(0));
+        }
+        if (!dateColumns.Contains(id.Identifiers[^1].Value)) return;
+        var token = value.ScriptTokenStream[value.FirstTokenIndex];
+        token.TokenType = TSqlTokenType.AsciiStringLiteral;
+        token.Text = "'1900-01-01'";
+    }
+
+    public override void Visit(BooleanComparisonExpression e) { Pair(e.FirstExpression, e.SecondExpression); Pair(e.SecondExpression, e.FirstExpression); }
+
+    public override void Visit(AssignmentSetClause s) => Pair(s.Column, s.NewValue);
+
+    public override void Visit(InsertSpecification s)
+    {
+        if (s.InsertSource is ValuesInsertSource values)
+            foreach (var row in values.RowValues)
+                for (int i = 0; i < Math.Min(row.ColumnValues.Count, s.Columns.Count); i++) Pair(s.Columns[i], row.ColumnValues[i]);
+    }
+}
+
 static class Translator
 {
     static readonly CultureInfo Inv = CultureInfo.InvariantCulture;
@@ -101,6 +136,7 @@ static class Translator
             case PredicateSetStatement or SetOnOffStatement or SetTransactionIsolationLevelStatement:
                 return null;
         }
+        statement.Accept(new EmptyDates(pg, vars));
         var tokens = Tokens(statement);
         string text = Emit(tokens, 0, tokens.Count, vars);
         using var cmd = new NpgsqlCommand(text, pg);

@@ -18,10 +18,14 @@ Public Class RangoPruebas
         Assert.Equal({"100", "200", "150", "Epson", "31/12/2027"}, fila.ItemArray.Select(Function(x) CStr(x)).ToArray())
         Assert.True(r.Modificar(c.Emp, c.Sucursal, ip, comp, 1, 500, 10, "HP", 3, "87654321", "30/06/2028"))
         Assert.Equal(500D, CDec(Bd.Valor("SELECT RANGO2 FROM DETPC WHERE IP = @p0", ip)))
+        ' an empty validity goes into the DATETIME column as SQL Server reads '': 1900-01-01
+        Assert.True(r.Modificar(c.Emp, c.Sucursal, ip, comp, 1, 600, 12, "Epson TM-U220", 3, "12345678", ""))
+        Dim det As DataRow = r.CargarDetPc(c.Emp, ip, c.Sucursal).Rows(0)
+        Assert.Equal({"600", "12", "Epson TM-U220", "12345678", "01/01/1900"}, {CStr(det("RANGO2")), CStr(det("ULTIMO")), det("IMPRESORA"), det("NROTIMBRADO"), det("VALIDEZ")})
         Assert.True(r.Eliminar(3, c.Emp, c.Sucursal, ip, comp, "1", "500", "10"))
         Assert.Equal(0, Bd.Cuenta("DETPC WHERE IP = @p0", ip))
         Dim audit As DataTable = Bd.Tabla("SELECT CODIGO, DESCRIPCION FROM AUDITORIA WHERE FORMULARIO = 'Rango Comprobante' AND CODEMPRESA = @p0 ORDER BY CODAUDITORIA", c.Emp)
-        Assert.Equal(3, audit.Rows.Count)
+        Assert.Equal(4, audit.Rows.Count)
         Assert.Equal("Sucursal: Central", audit.Rows(0)("CODIGO"))
         Assert.Equal("Ip:" & ip & "Comprobante: FC Rango1: 100 Rango2: 200 Ultimo: 150", audit.Rows(0)("DESCRIPCION"))
     End Sub
