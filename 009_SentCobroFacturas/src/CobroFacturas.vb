@@ -493,12 +493,9 @@ Public Class CobroFacturas
 
         Try
             ' The receipt's credits are the CODCREDITO values of its CAJATARJETABANCO rows (NULL on
-            ' type 1 cards), so they are read before those rows are deleted further down.
-            Dim creditosIngreso As New DataTable
-            cmd.Parameters.AddWithValue("@CODINGRESO", codIngreso)
-            cmd.CommandText = "SELECT CODCREDITO FROM CAJATARJETABANCO WHERE CODINGRESO = @CODINGRESO AND CODCREDITO IS NOT NULL"
-            creditosIngreso.Load(cmd.ExecuteReader())
-            cmd.Parameters.Clear()
+            ' type 1 cards, which delete nothing), so they are read before those rows are deleted.
+            Dim creditosIngreso As DataTable = funciones.DsRecorrerTabla("CODCREDITO", "CAJATARJETABANCO",
+                                                    "CODINGRESO", codIngreso, codempresa).Tables(0)
 
             ' The rates are only converted to invariant text for the audit entry; they are not
             ' written anywhere else.
@@ -556,7 +553,7 @@ Public Class CobroFacturas
 
             ' eliminar los creditos en base al ingreso
             For Each credito As DataRow In creditosIngreso.Rows
-                cmd.Parameters.AddWithValue("@CODCREDITO", credito("CODCREDITO"))
+                cmd.Parameters.AddWithValue("@CODCREDITO", credito("NUMCODIGO"))
                 sql = ""
                 sql = "DELETE FROM CREDITOS " &
                       "WHERE CODCREDITO = @CODCREDITO"
