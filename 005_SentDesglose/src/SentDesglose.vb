@@ -47,7 +47,7 @@ Public Class SentDesglose
     Public Function DsRecorrerCodigoenvio(ByVal codigo As Long) As DataTable
         ' The returned table is the shared dtCodigo field, which DsRecorrerDesglose also fills.
         ' The next call to either method clears its rows, and columns from earlier fills remain
-        ' because only rows are cleared. On any error the table comes back empty with no message.
+        ' because only rows are cleared. On an error the message is shown and the table comes back empty.
         dtCodigo.Rows.Clear()
         ser.Abrir(sqlc)
         sql = ""
@@ -59,6 +59,7 @@ Public Class SentDesglose
             da = New SqlDataAdapter(cmd)
             da.Fill(dtCodigo)
         Catch ex As Exception
+            MsgBox(ex.ToString())
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -84,9 +85,12 @@ Public Class SentDesglose
         da = New SqlDataAdapter(sql, cnn)
 
         ds = New DataSet
-        ' There is no Try here, so a failed query reaches the caller.
-        da.Fill(ds)
-        se.Cerrar(cnn)
+        ' A failed query reaches the caller, after the connection is closed.
+        Try
+            da.Fill(ds)
+        Finally
+            se.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 
@@ -102,7 +106,7 @@ Public Class SentDesglose
         sql = "SELECT E.CODENVIO AS CODIGO, NUMENVIO AS NUMERO,ED.RENDICION AS RENDIDO, RTRIM( CONVERT(VARCHAR(10),E.FECHAENVIO,103)) AS FECHAENVIO," & vbCrLf &
         "TC.NUMTIPOCOMPRO,V.NUMVENTA AS FACTURA,V.CODVENTA, " _
         & "C.DESCHOFER AS CHOFER,C.NUMCHOFER AS NUMCHOFER, C.CODCHOFER AS CODCHOFER," & vbCrLf _
-        & "EM.CODEMPAQUETADOR AS CODEMPAQUETADOR,EM.NUMEMPAQUETADOR AS NUMEMPAQUETADOR, EM.DESEMPAQUETADOR AS EMPAQUETADOR, VUELTO, ((TOTALEXENTA+TOTALGRAVADA+TOTALIVA)-TOTALDESCUENTO) AS TOTAL" & vbCrLf _
+        & "EM.CODEMPAQUETADOR AS CODEMPAQUETADOR,EM.NUMEMPAQUETADOR AS NUMEMPAQUETADOR, EM.DESEMPAQUETADOR AS EMPAQUETADOR, E.VUELTO, ((TOTALEXENTA+TOTALGRAVADA+TOTALIVA)-TOTALDESCUENTO) AS TOTAL" & vbCrLf _
         & "FROM ENVIOS E" & vbCrLf _
         & "INNER JOIN CHOFERES C ON E.CODCHOFER=C.CODCHOFER" & vbCrLf _
         & "INNER JOIN ENVIOSDETALLE ED ON E.CODENVIO=ED.CODENVIO " & vbCrLf _
@@ -113,8 +117,11 @@ Public Class SentDesglose
         da = New SqlDataAdapter(sql, cnn)
 
         ds = New DataSet
-        da.Fill(ds)
-        se.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            se.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 
@@ -339,7 +346,7 @@ Public Class SentDesglose
         Dim se As New ABD
         cnn = se.Abrir
         Dim myCommand As SqlCommand = cnn.CreateCommand
-        myTrans = sqlc.BeginTransaction(IsolationLevel.ReadCommitted, "insertarEnvios")
+        myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "insertarEnvios")
         myCommand.Connection = cnn
         myCommand.Transaction = myTrans
 
@@ -351,7 +358,7 @@ Public Class SentDesglose
                       "INSERT INTO ENVIOS (CODENVIO,CODCHOFER,CODUSUARIO,CODEMPRESA,CODEMPAQUETADOR, FECHAENVIO,CODCOMPROBANTE,NUMENVIO,  FECGRA)" & vbCrLf &
                       "VALUES (@CODIGO," & codchofer & ", " & codUsuario & ", " & vbCrLf &
                        "" & codEmpresa & ", " & codempaquetador & ", '" & fechaenvio & "', " & vbCrLf &
-                        "" & codComprobante & ", numenvio, GETDATE()) " & vbCrLf &
+                        "" & codComprobante & ", @NUMENVIO, GETDATE()) " & vbCrLf &
                        "UPDATE DETPC SET ULTIMO =  @NUMEROCOMPROBANTE " & vbCrLf &
                       "WHERE IP = @IP AND CODEMPRESA = " & codEmpresa & " " & vbCrLf &
                         "AND CODSUCURSAL = " & codSucursal & " AND CODCOMPROBANTE = " & codComprobante & " " & vbCrLf &
@@ -361,7 +368,7 @@ Public Class SentDesglose
             myCommand.Parameters.Clear()
             myCommand.Parameters.AddWithValue("@NUMENVIO", If(numenvio, ""))
             myCommand.Parameters.AddWithValue("@IP", If(codigo_ip, ""))
-            myCommand.ExecuteNonQuery()
+            dr = myCommand.ExecuteReader()
             Dim codigo As Long
             Dim numero As String
             If dr.HasRows Then
@@ -373,6 +380,7 @@ Public Class SentDesglose
             Dim iy As Integer
             Dim codProducto As Integer
             Dim vuelto As String
+            sql = "DECLARE @CODPRODUCTO INTEGER, @CODSUCURSAL INTEGER " & vbCrLf
             For iy = 0 To detalles.Rows.Count - 1
                 codProducto = detalles.Rows(iy).Item("codventa")
                 vuelto = detalles.Rows(iy).Item("vuelto")
@@ -418,7 +426,7 @@ Public Class SentDesglose
 
             Try
                 MsgBox(e.ToString)
-                myTrans.Rollback("TipoBilleteInsertar")
+                myTrans.Rollback("insertarEnvios")
             Catch ex2 As SqlException
                 If Not myTrans.Connection Is Nothing Then
                     Return 0
@@ -690,7 +698,7 @@ Public Class SentDesglose
 
     Public Function DsRecorrerDesglose(ByVal NumCierre As String, ByVal CodMoneda As Long) As DataTable
         ' This is the same shared dtCodigo as DsRecorrerCodigoenvio, so a table returned earlier
-        ' loses its rows here. Errors are swallowed and leave it empty.
+        ' loses its rows here. An error is shown and leaves it empty.
         dtCodigo.Rows.Clear()
         ser.Abrir(sqlc)
         sql = ""
@@ -712,6 +720,7 @@ Public Class SentDesglose
             da = New SqlDataAdapter(cmd)
             da.Fill(dtCodigo)
         Catch e As Exception
+            MsgBox(e.ToString())
         Finally
             cmd.Parameters.Clear()
             ser.Cerrar(sqlc)

@@ -129,6 +129,7 @@ Public Class CierreCaja
             MsgBox(ex.Message)
             Return False
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
     Public Function RealizarCierreBillete(ByVal numCaja As Long, ByVal codCobrador As Long, ByVal codUsuario As Long, ByVal codEmpresa As Long,
@@ -151,9 +152,6 @@ Public Class CierreCaja
 
         Dim idx As Integer
         Dim Importe_DG As String
-
-        cnn = New SqlConnection()
-        cnn = ser.Abrir
 
         Try
             sql = ""
@@ -293,6 +291,7 @@ Public Class CierreCaja
             MsgBox(ex.Message)
             Return False
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
     Public Function VerificarCierre(ByVal numCaja As Long, ByVal codEmpresa As Long, ByVal fechaCierre As String, ByVal forma As String) As Boolean
@@ -332,7 +331,7 @@ Public Class CierreCaja
             MsgBox(ex.ToString)
             Return False
         Finally
-            dr.Close()
+            If dr IsNot Nothing Then dr.Close()
             ser.Cerrar(cnn)
         End Try
     End Function
@@ -374,7 +373,7 @@ ELSE 2 END AS TURNO,CASE WHEN CONVERT(VARCHAR(10),GETDATE(),108)< '13:00:00' THE
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dr2.Close()
+            If dr2 IsNot Nothing Then dr2.Close()
             ser.Cerrar(cnnRDC)
         End Try
         ' If the time query failed, turno is still 0 and the turn-2 branch is used.
@@ -417,7 +416,7 @@ AND (SELECT COUNT(CODVENTA)FROM CAJAFACTURASCOBRADAS WHERE CODVENTA=V.CODVENTA)=
             MsgBox(ex.ToString)
             Return False
         Finally
-            dr.Close()
+            If dr IsNot Nothing Then dr.Close()
             ser.Cerrar(cnn)
         End Try
     End Function
@@ -439,11 +438,12 @@ AND (SELECT COUNT(CODVENTA)FROM CAJAFACTURASCOBRADAS WHERE CODVENTA=V.CODVENTA)=
             cnn = ser.Abrir
             cmd.Connection = cnn
             cmd.CommandText = sql
-            ' The reader is returned open, and the connection stays open with it, so the caller
-            ' must close it. On an error the message is shown and Nothing is returned.
-            dr = cmd.ExecuteReader
+            ' The reader is returned open, and closing it closes the connection. On an error the
+            ' connection is closed, the message is shown and Nothing is returned.
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
+            ser.Cerrar(cnn)
             MsgBox(ex.ToString)
         Finally
         End Try
@@ -458,13 +458,15 @@ AND (SELECT COUNT(CODVENTA)FROM CAJAFACTURASCOBRADAS WHERE CODVENTA=V.CODVENTA)=
         cmd.Parameters.AddWithValue("@FECHACIERRE", If(fecha, ""))
 
         Try
-            ' The breakdown is deleted detail-first, then its header, so no detail row is left
-            ' pointing at a removed header. The closing is found by exact FECCIERRE and register.
-            sql = "DECLARE @CODDESGLOSE NUMERIC(9) " & _
-                " SET @CODDESGLOSE = (SELECT CODDESGLOSE FROM DESGLOSEBILLETE WHERE NUMCIERRE = (SELECT NUMCIERRE FROM CAJACIERRE WHERE FECCIERRE = CAST(@FECHACIERRE AS DATETIME) AND NUMCAJA = '" & numCaja & "')) " & _
-                "DELETE FROM DESGLOSEBILLETEDET WHERE CODDESGLOSE = @CODDESGLOSE " & _
-                "DELETE FROM DESGLOSEBILLETEDETALLE WHERE CODDESGLOSE = @CODDESGLOSE " & _
-                " DELETE FROM DESGLOSEBILLETE WHERE CODDESGLOSE = @CODDESGLOSE "
+            ' The breakdowns (one per cash row) are deleted detail-first, then their headers, so no
+            ' detail row is left pointing at a removed header. The closing is found by exact
+            ' FECCIERRE, register and company.
+            sql = "DECLARE @NUMCIERRE NUMERIC(9) " & _
+                " SET @NUMCIERRE = (SELECT NUMCIERRE FROM CAJACIERRE WHERE FECCIERRE = CAST(@FECHACIERRE AS DATETIME) AND NUMCAJA = '" & numCaja & "' AND CODEMPRESA = @CODEMPRESA) " & _
+                "DELETE FROM DESGLOSEBILLETEDET WHERE CODDESGLOSE IN (SELECT CODDESGLOSE FROM DESGLOSEBILLETE WHERE NUMCIERRE = @NUMCIERRE) " & _
+                "DELETE FROM DESGLOSEBILLETEDETALLE WHERE CODDESGLOSE IN (SELECT CODDESGLOSE FROM DESGLOSEBILLETE WHERE NUMCIERRE = @NUMCIERRE) " & _
+                " DELETE FROM DESGLOSEBILLETE WHERE NUMCIERRE = @NUMCIERRE "
+            cmd.Parameters.AddWithValue("@CODEMPRESA", codEmpresa)
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
 
@@ -496,6 +498,7 @@ AND (SELECT COUNT(CODVENTA)FROM CAJAFACTURASCOBRADAS WHERE CODVENTA=V.CODVENTA)=
             MsgBox(ex.Message)
             Return False
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
     Public Function EliminarCierreBillete(ByVal numCaja As Long, ByVal fecha As String, ByVal codSucursal As Long, ByVal codUsuario As Long, ByVal codEmpresa As Long) As Boolean
@@ -536,6 +539,7 @@ AND (SELECT COUNT(CODVENTA)FROM CAJAFACTURASCOBRADAS WHERE CODVENTA=V.CODVENTA)=
             MsgBox(ex.Message)
             Return False
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
     Public Function DsRecorrerFormasCobroCierre(ByVal numcaja As Long, ByVal codigo_empresa As Long, ByVal Fecha_cierre As String) As SqlDataReader
@@ -558,11 +562,12 @@ AND (SELECT COUNT(CODVENTA)FROM CAJAFACTURASCOBRADAS WHERE CODVENTA=V.CODVENTA)=
             cmd.Connection = cnn
             cmd.CommandText = sql
             cmd.Parameters.AddWithValue("@FECHACIERRE", If(Fecha_cierre, ""))
-            ' The reader is returned open and its connection stays open; the caller closes it.
-            dr = cmd.ExecuteReader
+            ' The reader is returned open; closing it closes its connection.
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
 
             Return dr
         Catch ex As Exception
+            ser.Cerrar(cnn)
             MsgBox(ex.ToString)
         Finally
         End Try

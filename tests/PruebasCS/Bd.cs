@@ -57,6 +57,35 @@ namespace PruebasCS
             return cod;
         }
 
+        // Connections this machine holds open to the server (the port of the "BD" connection string).
+        public static int Conexiones()
+        {
+            int puerto = int.Parse(new SqlConnectionStringBuilder(ConfigurationManager.ConnectionStrings["BD"].ConnectionString).DataSource.Split(',')[1]);
+            return System.Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections()
+                .Count(t => t.RemoteEndPoint.Port == puerto && t.State == System.Net.NetworkInformation.TcpState.Established);
+        }
+
+        // Runs a job once and then three times more, and checks that those runs opened no connection: a
+        // connection a run leaves open can't be pooled again. What each run returns (a reader is closed
+        // first) is kept alive, so a connection it holds is not reclaimed; connections given up earlier
+        // are closed before the first run.
+        public static void SinConexionesAbiertas(Func<object> trabajo)
+        {
+            GC.Collect();
+            GC.WaitForPendingFinalizers();
+            SqlConnection.ClearAllPools();
+            var hechos = new List<object>();
+            int antes = 0;
+            for (int i = 0; i < 4; i++)
+            {
+                if (i == 1) antes = Conexiones();
+                hechos.Add(trabajo());
+                (hechos[i] as IDataReader)?.Close();
+            }
+            Assert.True(Conexiones() <= antes, "the job left a connection open");
+            GC.KeepAlive(hechos);
+        }
+
         public static long Empresa(string nombre = "Prueba") => Alta("EMPRESA", "CODEMPRESA, NOMFANTASIA", nombre);
     }
 }

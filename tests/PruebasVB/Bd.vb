@@ -51,6 +51,34 @@ Public Module Bd
         Return cod
     End Function
 
+    ''' <summary>Connections this machine holds open to the server (the port of the "BD" connection string).</summary>
+    Public Function Conexiones() As Integer
+        Dim puerto As Integer = CInt(New SqlConnectionStringBuilder(ConfigurationManager.ConnectionStrings("BD").ConnectionString).DataSource.Split(","c)(1))
+        Return Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpConnections().Count(
+            Function(t) t.RemoteEndPoint.Port = puerto AndAlso t.State = Net.NetworkInformation.TcpState.Established)
+    End Function
+
+    ''' <summary>
+    ''' Runs a job once and then three times more, and checks that those runs opened no connection: a
+    ''' connection a run leaves open can't be pooled again. What each run returns (a reader is closed
+    ''' first) is kept alive, so a connection it holds is not reclaimed; connections given up earlier
+    ''' are closed before the first run.
+    ''' </summary>
+    Public Sub SinConexionesAbiertas(ByVal trabajo As Func(Of Object))
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
+        SqlConnection.ClearAllPools()
+        Dim hechos As New List(Of Object)
+        Dim antes As Integer
+        For i As Integer = 0 To 3
+            If i = 1 Then antes = Conexiones()
+            hechos.Add(trabajo())
+            If TypeOf hechos(i) Is IDataReader Then CType(hechos(i), IDataReader).Close()
+        Next
+        Assert.True(Conexiones() <= antes, "the job left a connection open")
+        GC.KeepAlive(hechos)
+    End Sub
+
     Public Function Empresa() As Long
         Return Alta("EMPRESA", "CODEMPRESA, NOMFANTASIA", "Prueba")
     End Function

@@ -89,6 +89,18 @@ Public Class CierrePruebas
         Assert.True(cc.EliminarCierreBillete(c.NumCaja, "16/12/2026", c.Sucursal, 3, c.Emp))
         Assert.Equal(0, Bd.Cuenta("CAJACIERRE WHERE NUMCAJA = @p0", c.NumCaja))
         Assert.Equal(1, Bd.Cuenta("DESGLOSEBILLETE WHERE NUMCIERRE = @p0", cierre))
+
+        ' two cash rows, each with its breakdown, beside another company's closing of the register on that day
+        Dim dolar As Long = Bd.Alta("MONEDA", "CODMONEDA, NUMMONEDA, DESMONEDA, CODEMPRESA", "US", "Dolar", c.Emp)
+        Dim otra As Long = Bd.Alta("CAJACIERRE", "NUMCIERRE, NUMCAJA, FECCIERRE, CODEMPRESA", c.NumCaja, New Date(2026, 12, 17), Bd.Empresa())
+        Dim suyo As Long = Bd.Alta("DESGLOSEBILLETE", "CODDESGLOSE, NUMCIERRE", otra)
+        Dim dos As DataTable = Bd.Filas("CodForCobro, CodMoneda, Cotizacion1, Cotizacion2, Importe", {c.Efectivo, c.Moneda, "1", "1", "1.000"}, {c.Efectivo, dolar, "7.300", "1", "10"})
+        Assert.True(cc.RealizarCierreBillete(c.NumCaja, 1, 3, c.Emp, "17/12/2026", dos, c.Sucursal, billetes))
+        cierre = Bd.Valor("SELECT NUMCIERRE FROM CAJACIERRE WHERE NUMCAJA = @p0 AND CODEMPRESA = @p1", c.NumCaja, c.Emp)
+        Assert.Equal(2, Bd.Cuenta("DESGLOSEBILLETE WHERE NUMCIERRE = @p0", cierre))
+        Assert.True(cc.EliminarCierre(c.NumCaja, "17/12/2026", c.Sucursal, 3, c.Emp))
+        Assert.Equal(0, Bd.Cuenta("DESGLOSEBILLETE WHERE NUMCIERRE = @p0", cierre))
+        Assert.Equal(1, Bd.Cuenta("DESGLOSEBILLETE WHERE CODDESGLOSE = @p0", suyo))
     End Sub
 
     <Fact>
@@ -104,6 +116,8 @@ Public Class CierrePruebas
         dr.Close()
         filas.Sort()
         Assert.Equal({"1 GS 1234,50", "EF GS 200,00"}, filas.ToArray())
+        ' closing the reader closes its connection
+        Bd.SinConexionesAbiertas(Function() cc.DsRecorrerFormasCobroCierre(c.NumCaja, c.Emp, "15/12/2026"))
     End Sub
 
 End Class

@@ -79,6 +79,15 @@ Public Class DesglosePruebas
         Assert.Equal(15D, CDec(Bd.Valor("SELECT ULTIMO FROM DETPC WHERE CODEMPRESA = @p0", c.Emp)))
         Dim audit As DataRow = Bd.Tabla("SELECT DESCRIPCION1, NUMERO, CANTIDAD, INSERTAR FROM AUDITORIAMOVIMIENTO WHERE FORMULARIO = 'Envios' AND CODEMPRESA = @p0", c.Emp).Rows(0)
         Assert.Equal({"Central", "15", "2", "1"}, {audit(0), audit(1), audit(2), CStr(audit(3))})
+
+        ' the older variant saves a shipment with each invoice's change
+        Dim detalles As DataTable = Bd.Filas("codventa, vuelto, CODPRODUCTO", {ids(3), "1.250,75", 1}, {ids(4), "0", 2})
+        Dim otro As Integer = New SentDesglose.SentDesglose().Insertarenv(New Date(2026, 12, 16), "16", ids(0), ids(1), 3, c.Emp, CInt(c.Sucursal), CInt(ids(2)), detalles, "127.0.2.9")
+        Assert.Equal(cod + 1, otro)
+        Assert.Equal(16D, CDec(Bd.Valor("SELECT NUMENVIO FROM ENVIOS WHERE CODENVIO = @p0", otro)))
+        Assert.Equal({0D, 1250.75D}, Bd.Tabla("SELECT VUELTO FROM ENVIOSDETALLE WHERE CODENVIO = @p0 ORDER BY VUELTO", otro).Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0))).ToArray())
+        Assert.Equal(16D, CDec(Bd.Valor("SELECT ULTIMO FROM DETPC WHERE CODEMPRESA = @p0", c.Emp)))
+        Assert.Equal(2, Bd.Cuenta("AUDITORIAMOVIMIENTO WHERE FORMULARIO = 'Envios' AND INSERTAR = 1 AND CODEMPRESA = @p0", c.Emp))
     End Sub
 
     <Fact>
