@@ -102,6 +102,7 @@ Public Class Egresos
             cmdTmp.Parameters.AddWithValue("@OBSERVACION", observacion)
             cmdTmp.Parameters.AddWithValue("@NUMCHEQUE", numcheque)
             cmdTmp.Parameters.AddWithValue("@OBSERVACIONAUTO", observacionauto)
+            cmdTmp.Parameters.AddWithValue("@CODEMPRESA", codEmpresa)
 
             sql = ""
             sql = "INSERT INTO CAJAEGRESOS(CODEGRESO, CODTIPOEGRESO, NUMEROCUOTA, " _
@@ -120,9 +121,10 @@ Public Class Egresos
             cmdTmp.ExecuteNonQuery()
 
             sql = ""
-            ' The cheque is linked to the new egreso through CODEGRESO. The ingreso below carries
-            ' the same CODEGRESO, and Eliminarcopia finds both rows through that value.
-            sql = "UPDATE CHEQUERECIBIDO SET CODEGRESO = " & cod & " WHERE NUMCHEQUE = @NUMCHEQUE "
+            ' The company's cheque of that number that no egreso has cashed yet is linked to the new
+            ' egreso through CODEGRESO. The ingreso below carries the same CODEGRESO, and
+            ' Eliminarcopia finds both rows through that value.
+            sql = "UPDATE CHEQUERECIBIDO SET CODEGRESO = " & cod & " WHERE NUMCHEQUE = @NUMCHEQUE AND CODEMPRESA = @CODEMPRESA AND CODEGRESO IS NULL "
             cmdTmp.CommandText = sql
             cmdTmp.ExecuteNonQuery()
 
@@ -615,11 +617,13 @@ Public Class Egresos
             cnn = ser.Abrir
             cmd.Connection = cnn
             cmd.CommandText = sql
-            ' The caller owns this reader and its open connection. Nothing is returned on failure.
-            lector = cmd.ExecuteReader
+            ' The caller owns this reader; closing it closes its connection. On failure the
+            ' connection is closed and Nothing is returned.
+            lector = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return lector
 
         Catch ex As Exception
+            ser.Cerrar(cnn)
             MsgBox(ex.ToString)
         Finally
             'no cerramos la conexion, ya que esto luego se va a leer

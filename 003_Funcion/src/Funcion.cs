@@ -26,6 +26,7 @@ namespace Funcion
             {
                 ProjectData.SetProjectError(ex);
                 Interaction.MsgBox("No se pudo realizar la Conexión.\r\nVerifique el Servidor.", MsgBoxStyle.Critical | MsgBoxStyle.SystemModal, "Acceso");
+                ds = new DataSet();
                 ProjectData.ClearProjectError();
             }
             finally
@@ -555,7 +556,7 @@ namespace Funcion
             }
             SqlDataReader result;
             cmd = new SqlCommand(sql, cnn);
-            dr = cmd.ExecuteReader();
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection);
             result = dr;
             return result;
         }

@@ -71,11 +71,11 @@ namespace SentTipoTarjeta
             cmd1.Connection=cnn;
             cmd1.Transaction=myTrans;
 
-            if(Conversions.ToDouble(contable) == 0)
+            if(Conversion.Val(contable) == 0)
             {
                 contable = "NULL";
             }
-            if(Conversions.ToDouble(codcliente) == 0)
+            if(Conversion.Val(codcliente) == 0)
             {
                 codcliente = "NULL";
             }
@@ -98,7 +98,7 @@ namespace SentTipoTarjeta
                     "@ivacomision, "+
                     "@renta, "+
                     "@ivarenta, "+
-                    "NULL , "+
+                    "@contable , "+
                     "@codtarde , " +
                     "@codprocde)";
 
@@ -112,6 +112,7 @@ namespace SentTipoTarjeta
                 cmd1.Parameters.AddWithValue("@ivacomision", ValorSql(ivacomision));
                 cmd1.Parameters.AddWithValue("@renta", ValorSql(renta));
                 cmd1.Parameters.AddWithValue("@ivarenta", ValorSql(ivarenta));
+                cmd1.Parameters.AddWithValue("@contable", ValorSql(contable));
                 cmd1.Parameters.AddWithValue("@codtarde", ValorSql(codtarde));
                 cmd1.Parameters.AddWithValue("@codprocde", ValorSql(codprocde));
                 cmd1.ExecuteNonQuery();
@@ -225,11 +226,11 @@ namespace SentTipoTarjeta
             cmd1.Transaction=myTrans;
 
 
-            if(Conversions.ToDouble(contable) == 0)
+            if(Conversion.Val(contable) == 0)
             {
                 contable = "NULL";
             }
-            if(Conversions.ToDouble(codcliente) == 0)
+            if(Conversion.Val(codcliente) == 0)
             {
                 codcliente = "NULL";
             }
@@ -249,6 +250,7 @@ namespace SentTipoTarjeta
                     "IVACOMISION = @ivacomision, " +
                     "RENTA = @renta, " +
                     "IVARENTA = @ivarenta, " +
+                    "CODPLANCUENTA = @contable, " +
                     "CODTIPOTARJETADE = @codtarde, \r\n" +
                     "CODPROCESADORATARJETA = @codprocde \r\n" +
                     "WHERE codtarjeta = '"+
@@ -262,6 +264,7 @@ namespace SentTipoTarjeta
                 cmd1.Parameters.AddWithValue("@ivacomision", ValorSql(ivacomision));
                 cmd1.Parameters.AddWithValue("@renta", ValorSql(renta));
                 cmd1.Parameters.AddWithValue("@ivarenta", ValorSql(ivarenta));
+                cmd1.Parameters.AddWithValue("@contable", ValorSql(contable));
                 cmd1.Parameters.AddWithValue("@codtarde", ValorSql(codtarde));
                 cmd1.Parameters.AddWithValue("@codprocde", ValorSql(codprocde));
                 cmd1.ExecuteNonQuery();

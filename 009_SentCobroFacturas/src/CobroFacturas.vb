@@ -568,6 +568,15 @@ Public Class CobroFacturas
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
 
+            ' The deliveries of the receipt's invoices, which saving marked as settled, are pending
+            ' again.
+            sql = "UPDATE ENVIOSDETALLE SET RENDICION = NULL, FECHARENDICION = NULL " &
+                "WHERE CODVENTA IN (SELECT CODVENTA FROM CAJAFACTURASCOBRADAS WHERE CODINGRESO = @CODINGRESO)"
+            cmd.Parameters.AddWithValue("@CODINGRESO", codIngreso)
+            cmd.CommandText = sql
+            cmd.ExecuteNonQuery()
+            cmd.Parameters.Clear()
+
             sql = ""
             sql = "DELETE FROM CAJAFACTURASCOBRADAS " &
                 "WHERE CODINGRESO = " & codIngreso & " "
@@ -652,9 +661,9 @@ Public Class CobroFacturas
 
 
     ''' <summary>
-    ''' The reader is returned with its connection still open, so the caller must close it. On error
-    ''' the message is shown and Nothing is returned. The same applies to the other reader methods
-    ''' below.
+    ''' The reader is returned open, and closing it closes its connection. On error the connection is
+    ''' closed, the message is shown and Nothing is returned. The same applies to the other reader
+    ''' methods below.
     ''' </summary>
     Public Function DsRecorrerFacturasCobradas(ByVal CodigoIngreso As Long) As SqlClient.SqlDataReader
         Dim cmd As New SqlClient.SqlCommand
@@ -680,9 +689,10 @@ Public Class CobroFacturas
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
+            ser.Cerrar(cnn)
             MsgBox(ex.ToString)
         Finally
         End Try
@@ -708,9 +718,10 @@ Public Class CobroFacturas
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
+            ser.Cerrar(cnn)
             MsgBox(ex.ToString)
         Finally
         End Try
@@ -736,9 +747,10 @@ Public Class CobroFacturas
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
+            ser.Cerrar(cnn)
             MsgBox(ex.ToString)
         Finally
         End Try
@@ -763,9 +775,10 @@ Public Class CobroFacturas
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
+            ser.Cerrar(cnn)
             MsgBox(ex.ToString)
         Finally
         End Try
@@ -784,9 +797,10 @@ Public Class CobroFacturas
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
+            ser.Cerrar(cnn)
             MsgBox(ex.ToString)
         Finally
         End Try
@@ -816,9 +830,10 @@ Public Class CobroFacturas
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
+            ser.Cerrar(cnn)
             MsgBox(ex.ToString)
         Finally
         End Try

@@ -184,7 +184,9 @@ namespace SentSucursal
 				cmd.Connection = sqlc; cmd.CommandText = sql; da = new SqlDataAdapter(cmd); da.Fill(dtCodigo);
 			}
 			catch (Exception ex)
-			{ }
+			{
+				Interaction.MsgBox(ex.ToString(), MsgBoxStyle.OkOnly, null);
+			}
 			finally { ser.Cerrar(ref sqlc); }
 			return dtCodigo;
 		}
@@ -225,7 +227,10 @@ namespace SentSucursal
 				cmd.Connection = sqlc; cmd.CommandText = sql; da = new SqlDataAdapter(cmd); da.Fill(dtZona);
 			}
 			catch (Exception ex)
-			{ }
+			{
+				Interaction.MsgBox(ex.ToString(), MsgBoxStyle.OkOnly, null);
+			}
+			finally { ser.Cerrar(ref sqlc); }
 			return dtZona;
 		}
 

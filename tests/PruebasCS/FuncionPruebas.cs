@@ -113,6 +113,8 @@ namespace PruebasCS
             var leer = new Func<SqlDataReader, string[]>(dr => { var l = new List<string>(); while (dr.Read()) l.Add(dr["NumCodigo"] + " " + dr["Descripcion"]); dr.Close(); return l.ToArray(); });
             Assert.Equal(new[] { "GS Guaranies", "US Dolar" }, leer(f.Buscar_Tabla("CODMONEDA", "NUMMONEDA", "DESMONEDA", "MONEDA", "CODEMPRESA =", emp)));
             Assert.Equal(new[] { "US Dolar", "GS Guaranies" }, leer(f.Buscar_Tabla("CODMONEDA", "NUMMONEDA", "DESMONEDA", "MONEDA", "CODEMPRESA =", emp, 1)));
+            // closing the reader closes its connection
+            Bd.SinConexionesAbiertas(() => f.Buscar_Tabla("CODMONEDA", "NUMMONEDA", "DESMONEDA", "MONEDA", "CODEMPRESA =", emp));
         }
 
         [Fact]

@@ -74,6 +74,8 @@ namespace PruebasCS
             DataRow fila = new Sucursal().Zona(emp).Rows.Cast<DataRow>().Single();
             Assert.Equal("Centro / Paraguay / Central / Luque", fila["DESCRIPCION"]);
             Assert.Equal(zona, Convert.ToInt64(fila["CODIGO"]));
+            // the list leaves no connection open
+            Bd.SinConexionesAbiertas(() => { var s = new Sucursal(); s.Zona(emp); return s; });
         }
 
         [Fact]

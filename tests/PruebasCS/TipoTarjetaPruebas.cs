@@ -9,8 +9,8 @@ namespace PruebasCS
     {
         public TipoTarjetaPruebas() { Bd.Preparar(); }
 
-        private static int Insertar(long emp, string comision = "3", string cliente = "0") =>
-            new TipoTarjeta().Insertar(0, 3, emp.ToString(), "V", "Visa", "1", cliente, comision, "10", "1", "30", "0", "0", "0");
+        private static int Insertar(long emp, string comision = "3", string cliente = "0", string contable = "0") =>
+            new TipoTarjeta().Insertar(0, 3, emp.ToString(), "V", "Visa", "1", cliente, comision, "10", "1", "30", contable, "0", "0");
 
         [Fact]
         public void T1_AgregarModificarEliminarTipoTarjeta()
@@ -30,10 +30,16 @@ namespace PruebasCS
             Assert.True(new TipoTarjeta().Modificar(cod, 3, "V", "Visa Credito", emp, "1", cliente.ToString(), "2.5", "10", "1", "30", "0", "0", "0"));
             fila = Bd.Tabla("SELECT DESTARJETA, CODCLIENTE, COMISION FROM TIPOTARJETA WHERE CODTARJETA = @p0", cod).Rows[0];
             Assert.Equal(new object[] { "Visa Credito", (decimal)cliente, 2.5m }, new object[] { fila[0], Convert.ToDecimal(fila[1]), Convert.ToDecimal(fila[2]) });
+            // the accounting plan account is saved on insert and on change
+            long plan = Bd.Alta("PLANCUENTAS", "CODPLANCUENTA, NUMPLANCUENTA, DESPLANCUENTA, CODEMPRESA", "1.1.2", "Tarjetas", emp);
+            int otro = Insertar(emp, contable: plan.ToString());
+            Assert.Equal((decimal)plan, Convert.ToDecimal(Bd.Valor("SELECT CODPLANCUENTA FROM TIPOTARJETA WHERE CODTARJETA = @p0", otro)));
+            Assert.True(new TipoTarjeta().Modificar(otro, 3, "V", "Visa", emp, "1", "0", "3", "10", "1", "30", (plan + 1).ToString(), "0", "0"));
+            Assert.Equal(plan + 1m, Convert.ToDecimal(Bd.Valor("SELECT CODPLANCUENTA FROM TIPOTARJETA WHERE CODTARJETA = @p0", otro)));
             Assert.True(new TipoTarjeta().Eliminar(cod.ToString(), 3, emp));
             Assert.Equal(0, Bd.Cuenta("TIPOTARJETA WHERE CODTARJETA = @p0", cod));
             // the deletion is audited with the number and description read before the delete
-            Assert.Equal(3, Bd.Cuenta("AUDITORIA WHERE FORMULARIO = 'TipoTarjeta' AND CODEMPRESA = @p0", emp));
+            Assert.Equal(5, Bd.Cuenta("AUDITORIA WHERE FORMULARIO = 'TipoTarjeta' AND CODEMPRESA = @p0", emp));
             Assert.Equal("Visa Credito", Bd.Valor("SELECT DESCRIPCION FROM AUDITORIA WHERE ELIMINAR = 1 AND CODEMPRESA = @p0", emp));
         }
 

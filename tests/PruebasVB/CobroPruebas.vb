@@ -93,6 +93,8 @@ Public Class CobroPruebas
         Next
         Assert.Equal(0, Bd.Cuenta("CREDITOS WHERE CODCREDITO = @p0", credito))
         Assert.Equal(1, Bd.Cuenta("CREDITOS WHERE CODCREDITO = @p0", deposito))
+        ' the delivery that the receipt settled is pending again
+        Assert.Equal(1, Bd.Cuenta("ENVIOSDETALLE WHERE CODENVIO = @p0 AND RENDICION IS NULL AND FECHARENDICION IS NULL", r.Envio))
         Dim audit As DataRow = Bd.Tabla("SELECT IMPORTE, ELIMINAR FROM AUDITORIAMOVIMIENTO WHERE CODEMPRESA = @p0 ORDER BY CODAUDITORIA DESC", r.C.Emp).Rows(0)
         Assert.Equal("1429568,00", audit("IMPORTE"))
         Assert.Equal(1, audit("ELIMINAR"))
@@ -120,6 +122,12 @@ Public Class CobroPruebas
         Assert.Equal({"20/12/2026", "21/12/2026"}, leer(cf.DsRecorrerCheque(cod), "VENCIMIENTO"))
         Assert.Equal({"Visa", "Debito"}, leer(cf.DsRecorrerTarjeta(cod), "DESTARJETA"))
         Assert.Equal({"NC-1"}, leer(cf.DsRecorrerNotaCredito(cod), "NUMNOTACREDITO"))
+        ' closing a reader closes its connection
+        Dim lectores As Func(Of Long, SqlDataReader)() = {AddressOf cf.DsRecorrerFacturasCobradas, AddressOf cf.DsRecorrerFormasCobro, AddressOf cf.DsRecorrerCheque,
+                                                          AddressOf cf.DsRecorrerTarjeta, AddressOf cf.DsRecorrerNotaCredito}
+        For Each lector As Func(Of Long, SqlDataReader) In lectores
+            Bd.SinConexionesAbiertas(Function() lector(cod))
+        Next
 
         Dim otro As Long = Bd.Alta("COBRADOR", "CODCOBRADOR, NUMCOBRADOR, DESCOBRADOR", "8", "Rosa")
         Assert.True(cf.ActualizaCobrador(cod, otro))

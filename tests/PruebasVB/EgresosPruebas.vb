@@ -47,10 +47,15 @@ Public Class EgresosPruebas
         Dim cobranza As Long = Bd.Alta("COBRANZAS", "CODCOBRANZA")
         Dim numero As String = "CH" & cobranza
         Bd.Tabla("INSERT INTO CHEQUERECIBIDO(CODBANCO, NUMCHEQUE, IMPORTE, CODCOBRANZA, CODEMPRESA) VALUES(@p0, @p1, 5000, @p2, @p3)", banco, numero, cobranza, c.Emp)
+        ' the same number on another company's cheque and on one an earlier outflow cashed
+        Dim anterior As Long = Bd.Alta("CAJAEGRESOS", "CODEGRESO, CODEMPRESA", c.Emp)
+        Bd.Tabla("INSERT INTO CHEQUERECIBIDO(CODBANCO, NUMCHEQUE, IMPORTE, CODEMPRESA) VALUES(@p0, @p1, 100, @p2)", Bd.Alta("BANCO", "CODBANCO, DESBANCO", "Dos"), numero, Bd.Empresa())
+        Bd.Tabla("INSERT INTO CHEQUERECIBIDO(CODBANCO, NUMCHEQUE, IMPORTE, CODEGRESO, CODEMPRESA) VALUES(@p0, @p1, 200, @p2, @p3)", Bd.Alta("BANCO", "CODBANCO, DESBANCO", "Tres"), numero, anterior, c.Emp)
         Dim e As New Egresos
         Assert.True(e.Insertarcopia(c.TipoEgreso, 0, 0, c.NumCaja, "5000", c.Moneda, "1", "1", "15/12/2026", "Cheque", c.Usuario, c.Emp, c.ForCobro, numero))
         Dim cod As Long = CLng(Bd.Valor("SELECT MAX(CODEGRESO) FROM CAJAEGRESOS WHERE CODEMPRESA = @p0", c.Emp))
-        Assert.Equal(CDec(cod), CDec(Bd.Valor("SELECT CODEGRESO FROM CHEQUERECIBIDO WHERE NUMCHEQUE = @p0", numero)))
+        Assert.Equal(CDec(cod), CDec(Bd.Valor("SELECT CODEGRESO FROM CHEQUERECIBIDO WHERE NUMCHEQUE = @p0 AND CODBANCO = @p1", numero, banco)))
+        Assert.Equal(1, Bd.Cuenta("CHEQUERECIBIDO WHERE CODEGRESO = @p0", cod))
         Dim ingreso As DataRow = Bd.Tabla("SELECT TIPOINGRESO, CODFORCOBRO, IMPORTE, OBSERVACION FROM CAJAINGRESOS WHERE CODEGRESO = @p0", cod).Rows(0)
         Assert.Equal(1, ingreso("TIPOINGRESO"))
         Assert.Equal(2D, CDec(ingreso("CODFORCOBRO")))
@@ -61,7 +66,8 @@ Public Class EgresosPruebas
         Assert.True(e.Eliminarcopia(cod, c.NumCaja, c.TipoEgreso, "5000", c.Moneda, "1", "1", "15/12/2026", "Cheque", c.Usuario, c.Emp))
         Assert.Equal(0, Bd.Cuenta("CAJAEGRESOS WHERE CODEGRESO = @p0", cod))
         Assert.Equal(0, Bd.Cuenta("CAJAINGRESOS WHERE CODEGRESO = @p0", cod))
-        Assert.Equal(0, Bd.Cuenta("CHEQUERECIBIDO WHERE NUMCHEQUE = @p0", numero))
+        Assert.Equal(0, Bd.Cuenta("CHEQUERECIBIDO WHERE NUMCHEQUE = @p0 AND CODBANCO = @p1", numero, banco))
+        Assert.Equal(1, Bd.Cuenta("CHEQUERECIBIDO WHERE NUMCHEQUE = @p0 AND CODEGRESO = @p1", numero, anterior))
         Assert.Equal(0, Bd.Cuenta("COBRANZAS WHERE CODCOBRANZA = @p0", cobranza))
         Assert.Equal(2, Bd.Cuenta("AUDITORIAMOVIMIENTO WHERE CODEMPRESA = @p0 AND ELIMINAR = 1", c.Emp))
     End Sub
@@ -94,9 +100,10 @@ Public Class EgresosPruebas
         Bd.Alta("COTIZACION", "CODCOTIZACION, CODMONEDA, CODEMPRESA, FECHAMOVIMIENTO, FACTORCOBRO, FACTORVENTA", dolar, c.Emp, New Date(2026, 12, 1), 7000D, 7100D)
         Bd.Alta("COTIZACION", "CODCOTIZACION, CODMONEDA, CODEMPRESA, FECHAMOVIMIENTO, FACTORCOBRO, FACTORVENTA", dolar, c.Emp, New Date(2026, 12, 14), 7300.5D, 7400D)
         Bd.Alta("COTIZACION", "CODCOTIZACION, CODMONEDA, CODEMPRESA, FECHAMOVIMIENTO, FACTORCOBRO, FACTORVENTA", c.Moneda, c.Emp, New Date(2026, 12, 10), 1D, 1D)
-        Dim lectores As SqlDataReader() = {New Egresos().RecorrerCotizacion(CInt(c.Emp)), New SentCierreCaja.CierreCaja().RecorrerCotizacion(CInt(c.Emp)),
-                                           New SentCobroFacturas.CobroFacturas().RecorrerCotizacion(CInt(c.Emp))}
-        For Each dr As SqlDataReader In lectores
+        Dim lectores As Func(Of SqlDataReader)() = {Function() New Egresos().RecorrerCotizacion(CInt(c.Emp)), Function() New SentCierreCaja.CierreCaja().RecorrerCotizacion(CInt(c.Emp)),
+                                                    Function() New SentCobroFacturas.CobroFacturas().RecorrerCotizacion(CInt(c.Emp))}
+        For Each leer As Func(Of SqlDataReader) In lectores
+            Dim dr As SqlDataReader = leer()
             Dim filas As New List(Of String)
             While dr.Read()
                 filas.Add(dr("DESMONEDA") & " " & dr("FACTORCOBRO") & " " & dr("FACTORVENTA") & " " & dr("FECHA"))
@@ -104,6 +111,8 @@ Public Class EgresosPruebas
             dr.Close()
             filas.Sort()
             Assert.Equal({"Dolar 7300,5000 7400,0000 14/12/2026", "Guaranies 1,0000 1,0000 10/12/2026"}, filas.ToArray())
+            ' closing the reader closes its connection
+            Bd.SinConexionesAbiertas(leer)
         Next
     End Sub
 
