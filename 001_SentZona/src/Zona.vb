@@ -213,6 +213,8 @@ Public Class Zona
             da.Fill(dtCargarCiudad)
         Catch ex As Exception
             MsgBox(ex.ToString())
+        Finally
+            ser.Cerrar(sqlc)
         End Try
         Return dtCargarCiudad
     End Function
@@ -231,6 +233,8 @@ Public Class Zona
             da.Fill(dtCargarCiudad)
         Catch ex As Exception
             MsgBox(ex.ToString())
+        Finally
+            ser.Cerrar(sqlc)
         End Try
         Return dtCargarCiudad
     End Function

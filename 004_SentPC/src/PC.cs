@@ -179,8 +179,14 @@ namespace SentPC
             sql = "SELECT RTRIM(IP) as IP FROM PC WHERE CODEMPRESA = " + Codigo_De_Empresa + " ORDER BY IP";
             da = new SqlDataAdapter(sql, cnn);
             ds = new DataSet();
-            da.Fill(ds);
-            ser.Cerrar(ref cnn);
+            try
+            {
+                da.Fill(ds);
+            }
+            finally
+            {
+                ser.Cerrar(ref cnn);
+            }
             return ds;
         }
         public DataSet DsRecorrerDescripcion(string Codigo_De_Pc, long Codigo_De_Empresa)
@@ -195,8 +201,14 @@ namespace SentPC
             da = new SqlDataAdapter(sql, cnn);
             da.SelectCommand.Parameters.AddWithValue("@IP", Codigo_De_Pc ?? "");
             ds = new DataSet();
-            da.Fill(ds);
-            ser.Cerrar(ref cnn);
+            try
+            {
+                da.Fill(ds);
+            }
+            finally
+            {
+                ser.Cerrar(ref cnn);
+            }
             return ds;
         }
     }

@@ -61,6 +61,36 @@ Public Class SentCreditos
             cmd.ExecuteNonQuery()
             cmd.Parameters.Clear()
 
+            ' The deposit's cheques and its banknote breakdown are saved as Modificar saves them.
+            For Each cheque As DataRow In dtDetalle.Rows
+                cmd.CommandText = " DECLARE @CODAFECTADA NUMERIC(18) SET @CODAFECTADA = (SELECT ISNULL(MAX(CODAFECTADA),0) FROM CREDITOSCHEQUE)  + 1 INSERT INTO CREDITOSCHEQUE(CODAFECTADA, CODCREDITO, CODBANCO, NUMCHEQUE) VALUES (@CODAFECTADA, @CODCREDITO, @CODBANCO, @NUMCHEQUE)"
+                cmd.Parameters.AddWithValue("@CODCREDITO", codcredito)
+                cmd.Parameters.AddWithValue("@CODBANCO", cheque("CODBANCO"))
+                cmd.Parameters.AddWithValue("@NUMCHEQUE", cheque("NUMCHEQUE").ToString())
+                cmd.ExecuteNonQuery()
+                cmd.Parameters.Clear()
+            Next
+            If dtBilletes.Rows.Count > 0 Then
+                cmd.CommandText = "DECLARE @CODDESGLOSE NUMERIC(9)  SET @CODDESGLOSE = (SELECT ISNULL(MAX(CODDESGLOSE),0) + 1 FROM DESGLOSEBILLETE)  INSERT INTO DESGLOSEBILLETE (CODDESGLOSE, CODCREDITO, CODEMPRESA, CODUSUARIO, FECGRA)  VALUES(@CODDESGLOSE, @CODCREDITO, @CODEMPRESA, @CODUSUARIO, GETDATE())  INSERT INTO DESGLOSEBILLETEDETALLE (CODDESGLOSE, CODMONEDA, IMPORTE)  VALUES(@CODDESGLOSE, @CODMONEDA, @EFECTIVO )  SELECT @CODDESGLOSE  AS CODDESGLOSE "
+                cmd.Parameters.AddWithValue("@CODCREDITO", codcredito)
+                cmd.Parameters.AddWithValue("@CODEMPRESA", codempresa)
+                cmd.Parameters.AddWithValue("@CODUSUARIO", codusuario)
+                cmd.Parameters.AddWithValue("@CODMONEDA", CodMoneda)
+                cmd.Parameters.AddWithValue("@EFECTIVO", If(efectivo, ""))
+                Dim CodDesglose As Object = cmd.ExecuteScalar()
+                cmd.Parameters.Clear()
+                For Each billete As DataRow In dtBilletes.Rows
+                    cmd.CommandText = "INSERT INTO DESGLOSEBILLETEDET(CODDESGLOSE, CODMONEDA, CODBILLETE, CANTIDAD, IMPORTE)  VALUES (@CODDESGLOSE, @CODMONEDA, @CODBILLETE, @CANTIDAD, @VALOR)"
+                    cmd.Parameters.AddWithValue("@CODDESGLOSE", CodDesglose)
+                    cmd.Parameters.AddWithValue("@CODMONEDA", CodMoneda)
+                    cmd.Parameters.AddWithValue("@CODBILLETE", billete("CODBILLETE"))
+                    cmd.Parameters.AddWithValue("@CANTIDAD", billete("CANTIDAD"))
+                    cmd.Parameters.AddWithValue("@VALOR", CStr(billete("VALOR")).Replace(".", "").Replace(",", "."))
+                    cmd.ExecuteNonQuery()
+                    cmd.Parameters.Clear()
+                Next
+            End If
+
             auditoria.InsertarMovimiento("Depósitos", sentfuncion.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "CODSUCURSAL", codsucursal, codempresa), "Tipo Crédito = " & sentfuncion.Descripcion_Tabla("DESTIPOCREDITO", "TIPOCREDITO", "CODTIPOCREDITO", CodTipoCredito, codempresa) & " Detalle = " & detalle, "" & numdeposito & " Cuenta = " & numcuenta & " Banco = " & sentfuncion.Descripcion_Tabla("DESBANCO", "BANCO", "CODBANCO", CodBanco, codempresa), sentfuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", CodMoneda, codempresa), cotizacion1, cotizacion2, FECHA, FECHA, "", "Importe Cheque = " & Importe & " Importe efectivo = " & efectivo, 0, 1, 0, 0, codusuario, codempresa, cmd)
 
             myTrans.Commit()
@@ -250,8 +280,11 @@ Public Class SentCreditos
                     " AND RTRIM(C.NUMCUENTA) <> '99' "
         da = New SqlDataAdapter(sql, cnn)
         ds = New DataSet
-        da.Fill(ds)
-        ABD.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            ABD.Cerrar(cnn)
+        End Try
 
         Return ds
     End Function
@@ -272,8 +305,11 @@ Public Class SentCreditos
         da = New SqlDataAdapter(sql, cnn)
         da.SelectCommand.Parameters.AddWithValue("@CODCREDITO", If(codigo_de_busqueda, ""))
         ds = New DataSet
-        da.Fill(ds)
-        ABD.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            ABD.Cerrar(cnn)
+        End Try
 
         Return ds
     End Function
@@ -314,6 +350,7 @@ Public Class SentCreditos
         cnn = ABD.Abrir
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "ConciliarDepositos")
 
+        cmd = New SqlCommand
         cmd.Connection = cnn
         cmd.Transaction = myTrans
         Try
@@ -396,6 +433,7 @@ Public Class SentCreditos
         cnn = ABD.Abrir
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "DesconciliarDepositos")
 
+        cmd = New SqlCommand
         cmd.Connection = cnn
         cmd.Transaction = myTrans
         Try

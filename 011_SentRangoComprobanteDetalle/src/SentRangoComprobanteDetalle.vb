@@ -121,7 +121,7 @@ Public Class SentRangoComprobanteDetalle
                 ser.Cerrar(sqlc)
             End Try
         Finally
-
+            ser.Cerrar(sqlc)
         End Try
 
     End Function
@@ -248,6 +248,7 @@ Public Class SentRangoComprobanteDetalle
             da.Fill(dt)
 
         Catch ex As Exception
+            MsgBox(ex.ToString)
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -302,7 +303,7 @@ Public Class SentRangoComprobanteDetalle
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
-            dr.Close()
+            If dr IsNot Nothing Then dr.Close()
             ser.Cerrar(sqlc)
         End Try
         Return Ultimo
@@ -431,7 +432,7 @@ Public Class SentRangoComprobanteDetalle
                 ser.Cerrar(sqlc)
             End Try
         Finally
-
+            ser.Cerrar(sqlc)
         End Try
 
     End Function
@@ -468,7 +469,7 @@ Public Class SentRangoComprobanteDetalle
                 ser.Cerrar(sqlc)
             End Try
         Finally
-
+            ser.Cerrar(sqlc)
         End Try
 
     End Function
@@ -567,7 +568,7 @@ Public Class SentRangoComprobanteDetalle
                 ser.Cerrar(sqlc)
             End Try
         Finally
-
+            ser.Cerrar(sqlc)
         End Try
 
     End Function
@@ -590,7 +591,7 @@ Public Class SentRangoComprobanteDetalle
             ' finds the column aliased MAXIMO.
             Return dr("maximo")
         Finally
-            dr.Close()
+            If dr IsNot Nothing Then dr.Close()
             ser.Cerrar(sqlc)
         End Try
     End Function
@@ -612,7 +613,7 @@ Public Class SentRangoComprobanteDetalle
             dr.Read()
             Return dr("maximo")
         Finally
-            dr.Close()
+            If dr IsNot Nothing Then dr.Close()
             ser.Cerrar(sqlc)
         End Try
     End Function

@@ -41,6 +41,15 @@ Public Class CreditosPruebas
         Assert.Equal("Tipo Crédito = Deposito Detalle = Deposito del dia", audit.Rows(0)("DESCRIPCION2"))
         Assert.Equal("Importe Cheque = 1000 Importe efectivo = 500", audit.Rows(0)("IMPORTE"))
         Assert.Equal({"100", "010", "001"}, audit.Rows.Cast(Of DataRow).Select(Function(r) r("INSERTAR") & r("MODIFICAR") & r("ELIMINAR")).ToArray())
+
+        ' a deposit recorded with cheques and banknotes keeps them
+        Assert.True(New SentCreditos.SentCreditos().Insertar("CTA" & d(0), "", c.Moneda, d(0), d(2), "79", "17/12/2026", "1234567", "1000", "100000", "1", "1", 3, CInt(c.Emp), "Con detalle", c.Sucursal,
+                                                             Bd.Filas("CODBANCO, NUMCHEQUE", {d(0), "333"}), Bd.Filas("CODBILLETE, CANTIDAD, VALOR", {billete, 2, "50.000"})))
+        Dim nuevo As Object = Bd.Valor("SELECT MAX(CODCREDITO) FROM CREDITOS WHERE CODEMPRESA = @p0", c.Emp)
+        Assert.Equal("333", Bd.Valor("SELECT NUMCHEQUE FROM CREDITOSCHEQUE WHERE CODCREDITO = @p0 AND CODBANCO = @p1", nuevo, d(0)))
+        Dim billetes As DataTable = New SentCreditos.SentCreditos().DsRecorrerBilletes(CLng(nuevo))
+        Assert.Equal("Cincuenta mil 2 100000", billetes.Rows.Cast(Of DataRow).Select(Function(r) r("BILLETE") & " " & r("CANTIDAD") & " " & CDec(r("IMPORTE")).ToString("0")).Single())
+        Assert.Equal(100000D, CDec(Bd.Valor("SELECT DB.IMPORTE FROM DESGLOSEBILLETE D INNER JOIN DESGLOSEBILLETEDETALLE DB ON DB.CODDESGLOSE = D.CODDESGLOSE WHERE D.CODCREDITO = @p0", nuevo)))
     End Sub
 
     <Fact>
@@ -96,11 +105,14 @@ Public Class CreditosPruebas
         Assert.Equal(New Date(2026, 12, 20), Bd.Valor("SELECT FECHACONCILIACION FROM CREDITOS WHERE CODCREDITO = @p0", uno))
         Assert.True(IsDBNull(Bd.Valor("SELECT FECHACONCILIACION FROM CREDITOS WHERE CODCREDITO = @p0", otro)))
         Assert.Equal(1, Bd.Cuenta("AUDITORIAMOVIMIENTO WHERE FORMULARIO = 'Conciliación de Depósitos' AND CANTIDAD = '1' AND CODEMPRESA = @p0", c.Emp))
+        ' a new instance reconciles and undoes as well
+        Assert.True(New SentCreditos.SentCreditos().Conciliar("20/12/2026", Marcar(s.DsConciliar("", c.Emp), otro), "Banco Uno", "CTA", "31/12/2026", 3, c.Emp))
+        Assert.Equal(0, Bd.Cuenta("CREDITOS WHERE FECHACONCILIACION IS NULL AND CODEMPRESA = @p0", c.Emp))
 
         Dim conciliados As DataTable = s.DsDesconciliar("", c.Emp)
-        Assert.Equal("20/12/2026", conciliados.Rows.Cast(Of DataRow).Single()("FECHACONCILIACION"))
-        Assert.True(s.Desconciliar(Marcar(conciliados, uno), "Banco Uno", "CTA", "31/12/2026", 3, c.Emp))
-        Assert.Equal(0, Bd.Cuenta("CREDITOS WHERE FECHACONCILIACION IS NOT NULL AND CODEMPRESA = @p0", c.Emp))
+        Assert.Equal({"20/12/2026", "20/12/2026"}, conciliados.Rows.Cast(Of DataRow).Select(Function(r) r("FECHACONCILIACION")).ToArray())
+        Assert.True(New SentCreditos.SentCreditos().Desconciliar(Marcar(conciliados, uno), "Banco Uno", "CTA", "31/12/2026", 3, c.Emp))
+        Assert.Equal(CDec(otro), CDec(Bd.Valor("SELECT CODCREDITO FROM CREDITOS WHERE FECHACONCILIACION IS NOT NULL AND CODEMPRESA = @p0", c.Emp)))
         Assert.Equal(1, Bd.Cuenta("AUDITORIAMOVIMIENTO WHERE FORMULARIO = 'Desconciliación de Depósitos' AND CODEMPRESA = @p0", c.Emp))
     End Sub
 
