@@ -3,7 +3,7 @@
 # Usage: stubs/sqlserver/start.sh [schema.sql]   (env: STANDIN_PORT, default 1433; STANDIN_DATABASE, default caja)
 set -euo pipefail
 dir="$(cd "$(dirname "${BASH_SOURCE[0]}")" && pwd)"
-schema="${1:-$dir/../../012_BD/src/schema.sql}"
+schema="${1:-$dir/../../src/BD/schema.sql}"
 port="${STANDIN_PORT:-1433}"
 database="${STANDIN_DATABASE:-caja}"
 
