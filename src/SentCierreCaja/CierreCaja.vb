@@ -31,9 +31,9 @@ Public Class CierreCaja
         cnn = New SqlConnection()
         cnn = ser.Abrir
         ' A result of 0 is taken as "no closings yet", so the first closing gets number 1.
-        Dim Maximo As Long = max.MaximoMas1("NUMCIERRE", "CAJACIERRE", cnn)
-        If Maximo = 0 Then
-            Maximo = 1
+        Dim numCierre As Long = max.MaximoMas1("NUMCIERRE", "CAJACIERRE", cnn)
+        If numCierre = 0 Then
+            numCierre = 1
         End If
 
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "CierreCaja")
@@ -55,7 +55,7 @@ Public Class CierreCaja
                   "FROM CAJACIERRE CCI WHERE CCI.NUMCAJA = " & numCaja & " " &
                   "AND CCI.CODEMPRESA = " & codEmpresa & "))" &
                   "INSERT INTO CAJACIERRE(NUMCIERRE, NUMCAJA, CODUSUARIO, CODEMPRESA, CODCOBRADOR, FECAPERTURA, FECCIERRE, " &
-                  "FECGRA) VALUES(" & Maximo & ", " & numCaja & ", " & codUsuario & ", " & codEmpresa & ", " & codCobrador & ", " &
+                  "FECGRA) VALUES(" & numCierre & ", " & numCaja & ", " & codUsuario & ", " & codEmpresa & ", " & codCobrador & ", " &
                   "ISNULL(@ULTIMAFECHA, @FECHACIERRE), @FECHACIERRE, " &
                   "GETDATE()) "
             cmd.CommandText = sql
@@ -91,7 +91,7 @@ Public Class CierreCaja
                 "AND TE.PRIORIDAD = 1), 0) " &
                 "INSERT INTO CAJASALDO(NUMCIERRE, CODFORCOBRO, CODMONEDA, COTIZACION1, COTIZACION2, " &
                 "SALDOINICIAL, SALDOCIERRE) " &
-                "VALUES(" & Maximo & ", @CODFORCOBRO, @CODMONEDA, @COTIZACION1, @COTIZACION2, " &
+                "VALUES(" & numCierre & ", @CODFORCOBRO, @CODMONEDA, @COTIZACION1, @COTIZACION2, " &
                 "@SALDOINICIAL, @IMPORTE) "
                 ' Each row's values replace the previous row's parameters on the shared command.
                 AsignarParametro(cmd, "@CODFORCOBRO", dtSaldo.Rows(i)("CodForCobro"))
@@ -110,7 +110,7 @@ Public Class CierreCaja
             ' moneda, cotizacion1, cotizacion2 and importe hold the values of the last dtSaldo row
             ' processed, and dtSaldo.Rows.Count records how many balances were written.
             auditoria.InsertarMovimiento("Cierre de Caja", sentFuncion.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "CODSUCURSAL", codsucursal, codEmpresa),
-                                    "", " Cierre Nro.: " & Maximo, sentFuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", moneda, codEmpresa),
+                                    "", " Cierre Nro.: " & numCierre, sentFuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", moneda, codEmpresa),
                                     cotizacion1, cotizacion2, fechaCierre, "", "", importe, dtSaldo.Rows.Count, 1, 0, 0, codUsuario, codEmpresa, cmd)
 
             myTrans.Commit()
@@ -137,9 +137,9 @@ Public Class CierreCaja
         Dim cmd As New SqlCommand()
         cnn = New SqlConnection()
         cnn = ser.Abrir
-        Dim Maximo As Long = max.MaximoMas1("NUMCIERRE", "CAJACIERRE", cnn)
-        If Maximo = 0 Then
-            Maximo = 1
+        Dim numCierre As Long = max.MaximoMas1("NUMCIERRE", "CAJACIERRE", cnn)
+        If numCierre = 0 Then
+            numCierre = 1
         End If
 
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "CierreCaja")
@@ -148,7 +148,7 @@ Public Class CierreCaja
         cmd.Transaction = myTrans
         cmd.Parameters.AddWithValue("@FECHACIERRE", If(fechaCierre, ""))
 
-        Dim Num_Cierre As Long
+        Dim codDesglose As Long
 
         Dim idx As Integer
         Dim Importe_DG As String
@@ -161,7 +161,7 @@ Public Class CierreCaja
                   "FROM CAJACIERRE CCI WHERE CCI.NUMCAJA = " & numCaja & " " &
                   "AND CCI.CODEMPRESA = " & codEmpresa & "))" &
                   "INSERT INTO CAJACIERRE(NUMCIERRE, NUMCAJA, CODUSUARIO, CODEMPRESA, CODCOBRADOR, FECAPERTURA, FECCIERRE, " &
-                  "FECGRA) VALUES(" & Maximo & ", " & numCaja & ", " & codUsuario & ", " & codEmpresa & ", " & codCobrador & ", " &
+                  "FECGRA) VALUES(" & numCierre & ", " & numCaja & ", " & codUsuario & ", " & codEmpresa & ", " & codCobrador & ", " &
                   "ISNULL(@ULTIMAFECHA, @FECHACIERRE), @FECHACIERRE, " &
                   "GETDATE()) "
             cmd.CommandText = sql
@@ -195,7 +195,7 @@ Public Class CierreCaja
                 "AND TE.PRIORIDAD = 1), 0) " &
                 "INSERT INTO CAJASALDO(NUMCIERRE, CODFORCOBRO, CODMONEDA, COTIZACION1, COTIZACION2, " &
                 "SALDOINICIAL, SALDOCIERRE) " &
-                "VALUES(" & Maximo & ", @CODFORCOBRO, @CODMONEDA, @COTIZACION1, @COTIZACION2, " &
+                "VALUES(" & numCierre & ", @CODFORCOBRO, @CODMONEDA, @COTIZACION1, @COTIZACION2, " &
                 "@SALDOINICIAL, @IMPORTE) "
                 AsignarParametro(cmd, "@CODFORCOBRO", dtSaldo.Rows(i)("CodForCobro"))
                 AsignarParametro(cmd, "@CODMONEDA", dtSaldo.Rows(i)("CodMoneda"))
@@ -227,17 +227,15 @@ Public Class CierreCaja
                                 " SET @CODDESGLOSE = (SELECT ISNULL(MAX(CODDESGLOSE),0) + 1 FROM DESGLOSEBILLETE) " & vbCrLf &
                                 " INSERT INTO DESGLOSEBILLETE (CODDESGLOSE, MON_CODMONEDA, CODFORCOBRO, CODEMPRESA, CODUSUARIO, FECGRA,NUMCIERRE) " & vbCrLf &
                                 " VALUES(@CODDESGLOSE, @CODMONEDA, @CODFORCOBRO, " & codEmpresa & ", " & vbCrLf &
-                                " " & codUsuario & ", GETDATE()," & Maximo & ") " & vbCrLf &
+                                " " & codUsuario & ", GETDATE()," & numCierre & ") " & vbCrLf &
                                 " INSERT INTO DESGLOSEBILLETEDETALLE (CODDESGLOSE, CODMONEDA, IMPORTE) " & vbCrLf &
                                 " VALUES(@CODDESGLOSE, @CODMONEDA, @IMPORTE_DG ) " & vbCrLf &
                                 " SELECT @CODDESGLOSE  AS CODDESGLOSE "
                         cmd.CommandText = sql
                         dr = cmd.ExecuteReader()
 
-                        ' Num_Cierre receives the new CODDESGLOSE returned by the final SELECT,
-                        ' not a closing number; the breakdown lines below are linked to it.
                         While dr.Read()
-                            Num_Cierre = CLng(dr("CODDESGLOSE"))
+                            codDesglose = CLng(dr("CODDESGLOSE"))
                         End While
                         sql = ""
                         'Recorro la tabla dtBilletes
@@ -253,7 +251,7 @@ Public Class CierreCaja
 
                             sql = sql & vbCrLf &
                     " INSERT INTO DESGLOSEBILLETEDET(CODDESGLOSE, CODMONEDA, CODBILLETE, CANTIDAD, IMPORTE) " & vbCrLf &
-                    " VALUES (" & Num_Cierre & ", @CODMONEDA, @CODBILLETE" & idx & "," & vbCrLf &
+                    " VALUES (" & codDesglose & ", @CODMONEDA, @CODBILLETE" & idx & "," & vbCrLf &
                     " @CANTIDAD" & idx & ", @VALOR" & idx & ") "
                             AsignarParametro(cmd, "@CODBILLETE" & idx, dtBilletes.Rows(idx)("CODBILLETE"))
                             AsignarParametro(cmd, "@CANTIDAD" & idx, dtBilletes.Rows(idx)("CANTIDAD"))
@@ -274,7 +272,7 @@ Public Class CierreCaja
 
             cmd.Parameters.Clear()
             auditoria.InsertarMovimiento("Cierre de Caja", sentFuncion.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "CODSUCURSAL", codsucursal, codEmpresa),
-                                    "", " Cierre Nro.: " & Maximo, sentFuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", moneda, codEmpresa),
+                                    "", " Cierre Nro.: " & numCierre, sentFuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", moneda, codEmpresa),
                                     cotizacion1, cotizacion2, fechaCierre, "", "", importe, dtSaldo.Rows.Count, 1, 0, 0, codUsuario, codEmpresa, cmd)
 
             myTrans.Commit()
@@ -341,7 +339,7 @@ Public Class CierreCaja
         Dim dr As SqlDataReader
         Dim cmd2 As New SqlCommand
         Dim dr2 As SqlDataReader
-        Dim cnnRDC As New SqlConnection
+        Dim cnnTurno As New SqlConnection
         Dim horario As String
         Dim turno As Integer
 
@@ -352,10 +350,10 @@ Public Class CierreCaja
             sql2 = "SELECT CASE WHEN CONVERT(VARCHAR(10),GETDATE(),108)< '13:00:00' THEN 1
 ELSE 2 END AS TURNO,CASE WHEN CONVERT(VARCHAR(10),GETDATE(),108)< '13:00:00' THEN '13:00:00' ELSE '13:00:00' END AS HORARIO "
 
-            cnnRDC = New SqlConnection()
-            cnnRDC = ser.Abrir
+            cnnTurno = New SqlConnection()
+            cnnTurno = ser.Abrir
 
-            cmd2.Connection = cnnRDC
+            cmd2.Connection = cnnTurno
             cmd2.CommandText = sql2
 
             dr2 = cmd2.ExecuteReader
@@ -374,7 +372,7 @@ ELSE 2 END AS TURNO,CASE WHEN CONVERT(VARCHAR(10),GETDATE(),108)< '13:00:00' THE
             MsgBox(ex.ToString)
         Finally
             If dr2 IsNot Nothing Then dr2.Close()
-            ser.Cerrar(cnnRDC)
+            ser.Cerrar(cnnTurno)
         End Try
         ' If the time query failed, turno is still 0 and the turn-2 branch is used.
         If turno = 1 Then

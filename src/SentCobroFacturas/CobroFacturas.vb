@@ -97,15 +97,15 @@ Public Class CobroFacturas
 
             ' Carga las facturas de Venta Cobradas
             Dim facturas As String = ""
-            Dim sqlstr As String = ""
+            Dim nroFactura As String = ""
             ' Each invoice number is looked up and joined with " - " for the audit text, and the
             ' invoice is linked to this receipt.
             For c As Integer = 0 To dtFacturasCobradas.Rows.Count - 1
-                sqlstr = funciones.Descripcion_Tabla("NUMVENTA", "VENTAS", "CODVENTA", dtFacturasCobradas.Rows(c).Item("CODVENTA"), codEmpresa)
+                nroFactura = funciones.Descripcion_Tabla("NUMVENTA", "VENTAS", "CODVENTA", dtFacturasCobradas.Rows(c).Item("CODVENTA"), codEmpresa)
                 If c = 0 Then
-                    facturas = sqlstr
+                    facturas = nroFactura
                 Else
-                    facturas = facturas & " - " & sqlstr
+                    facturas = facturas & " - " & nroFactura
                 End If
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@CODVENTA", dtFacturasCobradas.Rows(c).Item("CodVenta"))

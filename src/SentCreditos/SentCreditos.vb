@@ -207,7 +207,7 @@ Public Class SentCreditos
                 cmd.Parameters.Clear()
             Next
 
-            Dim CodCreditoDetalle As Long
+            Dim CodDesglose As Long
             If dtBilletes.Rows.Count > 0 Then
                 sql = ""
                 If dtBilletes.Rows(0)("CODDESGLOSE") = 0 Then
@@ -216,14 +216,14 @@ Public Class SentCreditos
                     cmd.Parameters.AddWithValue("@EFECTIVO", If(efectivo, ""))
                     dr = cmd.ExecuteReader
                     While dr.Read()
-                        CodCreditoDetalle = dr("CODDESGLOSE")
+                        CodDesglose = dr("CODDESGLOSE")
                     End While
                     dr.Close()
                     cmd.Parameters.Clear()
                     sql = ""
                 Else
-                    CodCreditoDetalle = dtBilletes.Rows(0)("CODDESGLOSE")
-                    sql = "DELETE FROM DESGLOSEBILLETEDET WHERE CODDESGLOSE = " & CodCreditoDetalle & " DELETE FROM DESGLOSEBILLETEDETALLE WHERE CODDESGLOSE = " & CodCreditoDetalle & " INSERT INTO DESGLOSEBILLETEDETALLE (CODDESGLOSE, CODMONEDA, IMPORTE) VALUES(" & CodCreditoDetalle & ", " & codmoneda & ", @EFECTIVO )"
+                    CodDesglose = dtBilletes.Rows(0)("CODDESGLOSE")
+                    sql = "DELETE FROM DESGLOSEBILLETEDET WHERE CODDESGLOSE = " & CodDesglose & " DELETE FROM DESGLOSEBILLETEDETALLE WHERE CODDESGLOSE = " & CodDesglose & " INSERT INTO DESGLOSEBILLETEDETALLE (CODDESGLOSE, CODMONEDA, IMPORTE) VALUES(" & CodDesglose & ", " & codmoneda & ", @EFECTIVO )"
                     cmd.Parameters.AddWithValue("@EFECTIVO", If(efectivo, ""))
                 End If
                 Dim Valor As String
@@ -231,7 +231,7 @@ Public Class SentCreditos
                     Valor = dtBilletes.Rows(fila)("VALOR")
                     Valor = Valor.Replace(".", "")
                     Valor = Valor.Replace(",", ".")
-                    sql = sql & "INSERT INTO DESGLOSEBILLETEDET(CODDESGLOSE, CODMONEDA, CODBILLETE, CANTIDAD, IMPORTE)  VALUES (" & CodCreditoDetalle & " , " & codmoneda & ", " & dtBilletes.Rows(fila)("CODBILLETE") & ",  " & dtBilletes.Rows(fila)("CANTIDAD") & ", @VALOR" & fila & "  )"
+                    sql = sql & "INSERT INTO DESGLOSEBILLETEDET(CODDESGLOSE, CODMONEDA, CODBILLETE, CANTIDAD, IMPORTE)  VALUES (" & CodDesglose & " , " & codmoneda & ", " & dtBilletes.Rows(fila)("CODBILLETE") & ",  " & dtBilletes.Rows(fila)("CANTIDAD") & ", @VALOR" & fila & "  )"
                     cmd.Parameters.AddWithValue("@VALOR" & fila, Valor)
                 Next
                 cmd.CommandText = sql

@@ -378,11 +378,11 @@ Public Class SentDesglose
                 dr.Close()
             End If
             Dim iy As Integer
-            Dim codProducto As Integer
+            Dim codVenta As Integer
             Dim vuelto As String
             sql = "DECLARE @CODPRODUCTO INTEGER, @CODSUCURSAL INTEGER " & vbCrLf
             For iy = 0 To detalles.Rows.Count - 1
-                codProducto = detalles.Rows(iy).Item("codventa")
+                codVenta = detalles.Rows(iy).Item("codventa")
                 vuelto = detalles.Rows(iy).Item("vuelto")
                 ' This turns es-PY style text into a dot-decimal number, e.g. "1.250,75" becomes
                 ' "1250.75".
@@ -391,7 +391,7 @@ Public Class SentDesglose
                 sql = sql + "SET @CODPRODUCTO = @CODPRODUCTO" & iy & " " & vbCrLf &
                             "SET @CODSUCURSAL = " & codSucursal & " " & vbCrLf &
                                                      "INSERT INTO ENVIOSDETALLE (CODENVIO, CODVENTA, VUELTO)  " &
-                                                     "VALUES (" & codigo & ", " & codProducto & ", @VUELTO" & iy & ")" & vbCrLf
+                                                     "VALUES (" & codigo & ", " & codVenta & ", @VUELTO" & iy & ")" & vbCrLf
                 myCommand.Parameters.AddWithValue("@CODPRODUCTO" & iy, detalles.Rows(iy).Item("CODPRODUCTO"))
                 myCommand.Parameters.AddWithValue("@VUELTO" & iy, If(vuelto, ""))
             Next
@@ -504,9 +504,9 @@ Public Class SentDesglose
             ' the batch text stays empty, ExecuteNonQuery throws, and the header insert and the
             ' DETPC update are rolled back too, so 0 is returned.
             For iy As Integer = 0 To detalles.Rows.Count - 1
-                Dim codProducto As Integer
-                codProducto = detalles.Rows(iy).Item("codventa")
-                sql = sql + "INSERT INTO ENVIOSDETALLE (CODENVIO, CODVENTA)  VALUES (" & codigo & ", " & codProducto & ")" & vbCrLf
+                Dim codVenta As Integer
+                codVenta = detalles.Rows(iy).Item("codventa")
+                sql = sql + "INSERT INTO ENVIOSDETALLE (CODENVIO, CODVENTA)  VALUES (" & codigo & ", " & codVenta & ")" & vbCrLf
             Next
 
 
@@ -573,13 +573,13 @@ Public Class SentDesglose
             ' current RENDICION. If no row is checked the command text stays empty,
             ' ExecuteNonQuery throws, and the method rolls back and returns 0.
             For iy As Integer = 0 To detalles.Rows.Count - 1
-                Dim codProducto As Integer
+                Dim codVenta As Integer
                 If detalles.Rows(iy).Item("RENDIDO") = True Then
-                    codProducto = detalles.Rows(iy).Item("codventa")
+                    codVenta = detalles.Rows(iy).Item("codventa")
 
                     ' i never changes, so every checked invoice gets RENDICION = 1. All of them
                     ' share the single @FECHA value bound below.
-                    sql = sql + "UPDATE ENVIOSDETALLE SET RENDICION = " & i & ",FECHARENDICION = @FECHA WHERE CODENVIO = " & codenvio & " AND CODVENTA=  " & codProducto & ""
+                    sql = sql + "UPDATE ENVIOSDETALLE SET RENDICION = " & i & ",FECHARENDICION = @FECHA WHERE CODENVIO = " & codenvio & " AND CODVENTA=  " & codVenta & ""
 
                 End If
 
