@@ -22,12 +22,10 @@ namespace Funcion
                 ds = new DataSet();
                 da.Fill(ds);
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(ex);
                 Interaction.MsgBox("No se pudo realizar la Conexión.\r\nVerifique el Servidor.", MsgBoxStyle.Critical | MsgBoxStyle.SystemModal, "Acceso");
                 ds = new DataSet();
-                ProjectData.ClearProjectError();
             }
             finally
             {
@@ -84,10 +82,8 @@ namespace Funcion
                     result = false;
                 }
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(ex);
-                ProjectData.ClearProjectError();
             }
             finally
             {
@@ -112,11 +108,9 @@ namespace Funcion
                 cmd = new SqlCommand(sql, cnn);
                 cmd.ExecuteNonQuery();
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(ex);
                 result = false;
-                ProjectData.ClearProjectError();
                 return result;
             }
             finally
@@ -160,11 +154,9 @@ namespace Funcion
                 num = Conversions.ToLong(dr["maximo"]);
                 result = true;
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(ex);
                 result = false;
-                ProjectData.ClearProjectError();
             }
             finally
             {
@@ -190,11 +182,9 @@ namespace Funcion
                 dr.Read();
                 result = Conversions.ToLong(dr["maximo"]);
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(ex);
                 result = 0L;
-                ProjectData.ClearProjectError();
             }
             finally
             {
@@ -223,10 +213,7 @@ namespace Funcion
                 }
                 catch (Exception ex)
                 {
-                    ProjectData.SetProjectError(ex);
-                    Exception ex2 = ex;
-                    Interaction.MsgBox("Error al cargar correos: " + ex2.Message, MsgBoxStyle.OkOnly, null);
-                    ProjectData.ClearProjectError();
+                    Interaction.MsgBox("Error al cargar correos: " + ex.Message, MsgBoxStyle.OkOnly, null);
                 }
                 finally
                 {
@@ -234,12 +221,9 @@ namespace Funcion
                     ser.Cerrar(ref cnn);
                 }
             }
-            catch (Exception ex3)
+            catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex3);
-                Exception ex4 = ex3;
-                Interaction.MsgBox("Error al obtener correos: " + ex4.Message, MsgBoxStyle.OkOnly, null);
-                ProjectData.ClearProjectError();
+                Interaction.MsgBox("Error al obtener correos: " + ex.Message, MsgBoxStyle.OkOnly, null);
             }
             return dataTable;
         }
@@ -259,11 +243,9 @@ namespace Funcion
                 dr.Read();
                 result = Conversions.ToLong(dr["maximo"]);
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(ex);
                 result = 0L;
-                ProjectData.ClearProjectError();
             }
             finally
             {
@@ -294,11 +276,9 @@ namespace Funcion
                         return result;
                     }
                 }
-                catch (Exception readEx)
+                catch (Exception)
                 {
-                    ProjectData.SetProjectError(readEx);
-                    result = Conversions.ToString(0);
-                    ProjectData.ClearProjectError();
+                    result = "0";
                     return result;
                 }
                 finally
@@ -310,12 +290,9 @@ namespace Funcion
             }
             catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
-                Interaction.MsgBox(ex2.ToString(), MsgBoxStyle.OkOnly, null);
-                ProjectData.ClearProjectError();
+                Interaction.MsgBox(ex.ToString(), MsgBoxStyle.OkOnly, null);
             }
-            result = Conversions.ToString(0);
+            result = "0";
             return result;
         }
 
@@ -334,11 +311,9 @@ namespace Funcion
                 dr.Read();
                 result = Conversions.ToLong(dr["maximo"]);
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(ex);
                 result = 0L;
-                ProjectData.ClearProjectError();
             }
             finally
             {
@@ -404,11 +379,9 @@ namespace Funcion
                         return result;
                     }
                 }
-                catch (Exception readEx)
+                catch (Exception)
                 {
-                    ProjectData.SetProjectError(readEx);
-                    result = Conversions.ToString(0);
-                    ProjectData.ClearProjectError();
+                    result = "0";
                     return result;
                 }
                 finally
@@ -420,12 +393,9 @@ namespace Funcion
             }
             catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
-                Interaction.MsgBox(ex2.ToString(), MsgBoxStyle.OkOnly, null);
-                ProjectData.ClearProjectError();
+                Interaction.MsgBox(ex.ToString(), MsgBoxStyle.OkOnly, null);
             }
-            result = Conversions.ToString(0);
+            result = "0";
             return result;
         }
 
@@ -464,28 +434,21 @@ namespace Funcion
             }
             catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
                 try
                 {
                     sqlTransaction.Rollback("Sistemas");
                 }
                 catch (SqlException ex3)
                 {
-                    ProjectData.SetProjectError(ex3);
-                    SqlException ex4 = ex3;
                     if (sqlTransaction.Connection != null)
                     {
                         result = false;
-                        ProjectData.ClearProjectError();
                         return result;
                     }
-                    Interaction.MsgBox(ex4.ToString(), MsgBoxStyle.OkOnly, null);
-                    ProjectData.ClearProjectError();
+                    Interaction.MsgBox(ex3.ToString(), MsgBoxStyle.OkOnly, null);
                 }
-                Interaction.MsgBox(ex2.ToString(), MsgBoxStyle.OkOnly, null);
+                Interaction.MsgBox(ex.ToString(), MsgBoxStyle.OkOnly, null);
                 result = false;
-                ProjectData.ClearProjectError();
             }
             finally
             {
@@ -515,11 +478,9 @@ namespace Funcion
                         return result;
                     }
                 }
-                catch (Exception readEx)
+                catch (Exception)
                 {
-                    ProjectData.SetProjectError(readEx);
-                    result = Conversions.ToString(0);
-                    ProjectData.ClearProjectError();
+                    result = "0";
                     return result;
                 }
                 finally
@@ -531,12 +492,9 @@ namespace Funcion
             }
             catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
-                Interaction.MsgBox(ex2.ToString(), MsgBoxStyle.OkOnly, null);
-                ProjectData.ClearProjectError();
+                Interaction.MsgBox(ex.ToString(), MsgBoxStyle.OkOnly, null);
             }
-            result = Conversions.ToString(0);
+            result = "0";
             return result;
         }
 
@@ -554,11 +512,9 @@ namespace Funcion
                     sql = "SELECT " + nombre_campo_codigo + " as Codigo, rtrim(" + nombre_campo_numcodigo + ") as NumCodigo, " + nombre_campo_descripcion + " AS Descripcion FROM " + nombre_tabla + " where " + sentencia_where + " " + Conversions.ToString(codigo_empresa) + " ORDER BY " + nombre_campo_descripcion + " ";
                     break;
             }
-            SqlDataReader result;
             cmd = new SqlCommand(sql, cnn);
             dr = cmd.ExecuteReader(CommandBehavior.CloseConnection);
-            result = dr;
-            return result;
+            return dr;
         }
 
         public bool SistemasExiste(string Nombre_Del_Sistema_A_Buscar, long Codigo_De_Empresa)
@@ -582,10 +538,8 @@ namespace Funcion
                     result = false;
                 }
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(ex);
-                ProjectData.ClearProjectError();
             }
             finally
             {

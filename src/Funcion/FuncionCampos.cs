@@ -44,10 +44,8 @@ namespace Funcion
                 SqlCommand comando = new SqlCommand("SELECT ISNULL(MAX(" + campo + "), 0) + 1 AS MAXIMO FROM " + tabla, cnn);
                 return Conversions.ToLong(comando.ExecuteScalar());
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(ex);
-                ProjectData.ClearProjectError();
                 return 0L;
             }
         }

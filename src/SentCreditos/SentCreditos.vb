@@ -507,7 +507,6 @@ Public Class SentCreditos
             cmd = New SqlCommand(sql, cnn)
             da = New SqlDataAdapter(cmd)
             da.Fill(dtCheques)
-            Dim cantidad As Long = dtCheques.Rows.Count
         Catch ex As Exception
             MsgBox(ex.ToString())
         Finally
@@ -625,7 +624,6 @@ Public Class SentCreditos
             cmd = New SqlCommand(sql, cnn)
             da = New SqlDataAdapter(cmd)
             da.Fill(dtBilletes)
-            Dim cantidad As Long = dtBilletes.Rows.Count
         Catch ex As Exception
             MsgBox(ex.ToString())
         Finally

@@ -25,8 +25,7 @@ Public Class SentDesglose
     Public Function DsRecorrerCodigo(ByVal cod_empresa As Long) As DataSet
 
         cnn = New SqlConnection
-        Dim ose As New ABD
-        cnn = ose.Abrir()
+        cnn = ser.Abrir()
         da = New SqlDataAdapter
         da = New SqlDataAdapter("SELECT codbillete FROM BILLETES WHERE CODEMPRESA = " & cod_empresa & "", cnn)
         ds = New DataSet
@@ -37,7 +36,7 @@ Public Class SentDesglose
         Catch ex As Exception
             MsgBox(ex.ToString())
         Finally
-            ose.Cerrar(cnn)
+            ser.Cerrar(cnn)
         End Try
 
         Return ds
@@ -70,8 +69,7 @@ Public Class SentDesglose
 
     Public Function DsRecorrerDescripcion(ByVal codigo_de_busqueda As Long, ByVal codigo_empresa As Long) As DataSet
         cnn = New SqlConnection
-        Dim se As New ABD
-        cnn = se.Abrir()
+        cnn = ser.Abrir()
         da = New SqlDataAdapter
         sql = ""
         ' The LEFT JOIN keeps a note whose currency has no MONEDA row, and its DESMONEDA and
@@ -89,7 +87,7 @@ Public Class SentDesglose
         Try
             da.Fill(ds)
         Finally
-            se.Cerrar(cnn)
+            ser.Cerrar(cnn)
         End Try
         Return ds
     End Function
@@ -97,8 +95,7 @@ Public Class SentDesglose
 
     Public Function DsRecorrerDescripcionenvios(ByVal codigo_de_busqueda As Long) As DataSet
         cnn = New SqlConnection
-        Dim se As New ABD
-        cnn = se.Abrir()
+        cnn = ser.Abrir()
         da = New SqlDataAdapter
         sql = ""
         ' The shape matches DsRecorrerDescripcionEnv, but there is no client column and RENDIDO
@@ -120,7 +117,7 @@ Public Class SentDesglose
         Try
             da.Fill(ds)
         Finally
-            se.Cerrar(cnn)
+            ser.Cerrar(cnn)
         End Try
         Return ds
     End Function
@@ -171,8 +168,7 @@ Public Class SentDesglose
                              ByVal desbillete As String, _
                              ByVal codusuario As Long, ByVal codempresa As Long) As Boolean
         cnn = New SqlConnection
-        Dim se As New ABD
-        cnn = se.Abrir()
+        cnn = ser.Abrir()
         Dim myCommand As SqlCommand = cnn.CreateCommand()
         b = DateTime.Parse(Now, formato)
         strFecha = b
@@ -202,7 +198,7 @@ Public Class SentDesglose
             End Try
             Return False
         Finally
-            se.Cerrar(cnn)
+            ser.Cerrar(cnn)
         End Try
     End Function
 
@@ -214,8 +210,7 @@ Public Class SentDesglose
                               ByVal usugra As Integer,
                               ByVal codempresa As Integer) As Boolean
         cnn = New SqlConnection
-        Dim se As New ABD
-        cnn = se.Abrir()
+        cnn = ser.Abrir()
 
         Dim myCommand As SqlCommand = cnn.CreateCommand()
         b = DateTime.Parse(Now, formato)
@@ -263,7 +258,7 @@ Public Class SentDesglose
             End Try
             Return False
         Finally
-            se.Cerrar(cnn)
+            ser.Cerrar(cnn)
         End Try
     End Function
 
@@ -275,8 +270,7 @@ Public Class SentDesglose
                              ByVal usugra As Integer,
                              ByVal codempresa As Integer) As Integer
         cnn = New SqlConnection
-        Dim se As New ABD
-        cnn = se.Abrir
+        cnn = ser.Abrir
         Dim myCommand As SqlCommand = cnn.CreateCommand
         ' The new key is Maximo plus one, computed before the transaction begins. The caller
         ' receives it, or 0 on failure.
@@ -329,7 +323,7 @@ Public Class SentDesglose
             End Try
             Return 0
         Finally
-            se.Cerrar(cnn)
+            ser.Cerrar(cnn)
         End Try
     End Function
     Public Function Insertarenv(ByVal fechaenvio As Date,
@@ -343,8 +337,7 @@ Public Class SentDesglose
                              ByVal detalles As DataTable,
                              ByVal codigo_ip As String) As Integer
         cnn = New SqlConnection
-        Dim se As New ABD
-        cnn = se.Abrir
+        cnn = ser.Abrir
         Dim myCommand As SqlCommand = cnn.CreateCommand
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "insertarEnvios")
         myCommand.Connection = cnn
@@ -434,7 +427,7 @@ Public Class SentDesglose
             End Try
             Return 0
         Finally
-            se.Cerrar(cnn)
+            ser.Cerrar(cnn)
         End Try
     End Function
     Public Function InsertarEnvio(ByVal fechaenvio As Date,
@@ -626,8 +619,7 @@ Public Class SentDesglose
                                  ByVal detalles As DataTable,
                                  ByVal codigo_ip As String) As Boolean
         cnn = New SqlConnection
-        Dim se As New ABD
-        cnn = se.Abrir()
+        cnn = ser.Abrir()
         Dim myCommand As SqlCommand = cnn.CreateCommand()
         b = DateTime.Parse(Now, formato)
         strFecha = b
@@ -682,7 +674,7 @@ Public Class SentDesglose
             End Try
             Return False
         Finally
-            se.Cerrar(cnn)
+            ser.Cerrar(cnn)
         End Try
     End Function
     ''' <summary>

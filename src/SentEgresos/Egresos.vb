@@ -146,9 +146,9 @@ Public Class Egresos
             ' still bound to myTrans, so the audit call receives the open transaction.
             cmdTmp.Parameters.Clear()
 
-            auditoria.InsertarMovimiento("Caja - Egreso", "CAJA Nro.: " & sentfuncion.Descripcion_Tabla("NUMEROCAJA", "CAJA", "NUMCAJA", numCaja, codEmpresa).ToString, "Concepto: " & sentfuncion.Descripcion_Tabla("DESTIPOEGRESO", "TIPOEGRESO", "CODTIPOEGRESO", CStr(codTipoEgreso), codEmpresa).ToString, cod, sentfuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", codMoneda, codEmpresa).ToString, cotizacion1, cotizacion2, fechaMovimiento, fechaMovimiento, observacion, importe, "", CByte(1), CByte(0), CByte(0), codUsuario, codEmpresa, cmdTmp)
+            auditoria.InsertarMovimiento("Caja - Egreso", "CAJA Nro.: " & sentfuncion.Descripcion_Tabla("NUMEROCAJA", "CAJA", "NUMCAJA", numCaja, codEmpresa), "Concepto: " & sentfuncion.Descripcion_Tabla("DESTIPOEGRESO", "TIPOEGRESO", "CODTIPOEGRESO", codTipoEgreso, codEmpresa), cod, sentfuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", codMoneda, codEmpresa), cotizacion1, cotizacion2, fechaMovimiento, fechaMovimiento, observacion, importe, "", 1, 0, 0, codUsuario, codEmpresa, cmdTmp)
 
-            auditoria.InsertarMovimiento("Caja - Ingreso", "CAJA Nro.: " & sentfuncion.Descripcion_Tabla("NUMEROCAJA", "CAJA", "NUMCAJA", numCaja, codEmpresa).ToString, "Concepto: " & sentfuncion.Descripcion_Tabla("DESTIPOEGRESO", "TIPOEGRESO", "CODTIPOEGRESO", codTipoEgreso, codEmpresa).ToString, codinger, sentfuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", codMoneda, codEmpresa).ToString, cotizacion1, cotizacion2, fechaMovimiento, fechaMovimiento, observacionauto, importe, "", CByte(1), CByte(0), CByte(0), codUsuario, codEmpresa, cmdTmp)
+            auditoria.InsertarMovimiento("Caja - Ingreso", "CAJA Nro.: " & sentfuncion.Descripcion_Tabla("NUMEROCAJA", "CAJA", "NUMCAJA", numCaja, codEmpresa), "Concepto: " & sentfuncion.Descripcion_Tabla("DESTIPOEGRESO", "TIPOEGRESO", "CODTIPOEGRESO", codTipoEgreso, codEmpresa), codinger, sentfuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", codMoneda, codEmpresa), cotizacion1, cotizacion2, fechaMovimiento, fechaMovimiento, observacionauto, importe, "", 1, 0, 0, codUsuario, codEmpresa, cmdTmp)
 
             'para que ejecute las peticiones en la base
             myTrans.Commit()
@@ -252,7 +252,7 @@ Public Class Egresos
 
             ' The three byte flags are 1,0,0 on inserts, 0,1,0 in Modificar and 0,0,1 in the
             ' deletions.
-            auditoria.InsertarMovimiento("Caja - Egreso", "CAJA Nro.: " & sentfuncion.Descripcion_Tabla("NUMEROCAJA", "CAJA", "NUMCAJA", numCaja, codEmpresa).ToString, "Concepto: " & sentfuncion.Descripcion_Tabla("DESTIPOEGRESO", "TIPOEGRESO", "CODTIPOEGRESO", CStr(codTipoEgreso), codEmpresa).ToString, cod, sentfuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", codMoneda, codEmpresa).ToString, cotizacion1, cotizacion2, fechaMovimiento, fechaMovimiento, observacion, importe, "", CByte(1), CByte(0), CByte(0), codUsuario, codEmpresa, cmdTmp)
+            auditoria.InsertarMovimiento("Caja - Egreso", "CAJA Nro.: " & sentfuncion.Descripcion_Tabla("NUMEROCAJA", "CAJA", "NUMCAJA", numCaja, codEmpresa), "Concepto: " & sentfuncion.Descripcion_Tabla("DESTIPOEGRESO", "TIPOEGRESO", "CODTIPOEGRESO", codTipoEgreso, codEmpresa), cod, sentfuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", codMoneda, codEmpresa), cotizacion1, cotizacion2, fechaMovimiento, fechaMovimiento, observacion, importe, "", 1, 0, 0, codUsuario, codEmpresa, cmdTmp)
 
             'para que ejecute las peticiones en la base
             myTrans.Commit()
@@ -325,7 +325,7 @@ Public Class Egresos
 
             cmdTmp.Parameters.Clear()
 
-            auditoria.InsertarMovimiento("Caja - Egreso", "CAJA Nro.: " & sentfuncion.Descripcion_Tabla("NUMEROCAJA", "CAJA", "NUMCAJA", numCaja, codEmpresa).ToString, "Concepto: " & sentfuncion.Descripcion_Tabla("DESTIPOEGRESO", "TIPOEGRESO", "CODTIPOEGRESO", codTipoEgreso, codEmpresa).ToString, codEgreso, sentfuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", CodMoneda, codEmpresa).ToString, cotizacion1, cotizacion2, fechaMovimiento, fechaMovimiento, observacion, importe, "", CByte(0), CByte(1), CByte(0), codUsuario, codEmpresa, cmdTmp)
+            auditoria.InsertarMovimiento("Caja - Egreso", "CAJA Nro.: " & sentfuncion.Descripcion_Tabla("NUMEROCAJA", "CAJA", "NUMCAJA", numCaja, codEmpresa), "Concepto: " & sentfuncion.Descripcion_Tabla("DESTIPOEGRESO", "TIPOEGRESO", "CODTIPOEGRESO", codTipoEgreso, codEmpresa), codEgreso, sentfuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", CodMoneda, codEmpresa), cotizacion1, cotizacion2, fechaMovimiento, fechaMovimiento, observacion, importe, "", 0, 1, 0, codUsuario, codEmpresa, cmdTmp)
 
             'para que ejecute las peticiones en la base
             myTrans.Commit()
@@ -378,7 +378,7 @@ Public Class Egresos
             cmdTmp.CommandText = sql
             cmdTmp.ExecuteNonQuery()
 
-            auditoria.InsertarMovimiento("Caja - Egreso", "CAJA Nro.: " & sentfuncion.Descripcion_Tabla("NUMEROCAJA", "CAJA", "NUMCAJA", numcaja, codempresa).ToString, "Concepto: " & sentfuncion.Descripcion_Tabla("DESTIPOEGRESO", "TIPOEGRESO", "CODTIPOEGRESO", codtipoegreso, codempresa).ToString, codEgreso, sentfuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", codmoneda, codempresa).ToString, cotizacion1, cotizacion2, fechamovimiento, fechamovimiento, observacion, importe, "", CByte(0), CByte(0), CByte(1), codusuario, codempresa, cmdTmp)
+            auditoria.InsertarMovimiento("Caja - Egreso", "CAJA Nro.: " & sentfuncion.Descripcion_Tabla("NUMEROCAJA", "CAJA", "NUMCAJA", numcaja, codempresa), "Concepto: " & sentfuncion.Descripcion_Tabla("DESTIPOEGRESO", "TIPOEGRESO", "CODTIPOEGRESO", codtipoegreso, codempresa), codEgreso, sentfuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", codmoneda, codempresa), cotizacion1, cotizacion2, fechamovimiento, fechamovimiento, observacion, importe, "", 0, 0, 1, codusuario, codempresa, cmdTmp)
 
             'para que ejecute las peticiones en la base
             myTrans.Commit()
@@ -486,10 +486,10 @@ Public Class Egresos
             cmdTmp.CommandText = sql
             cmdTmp.ExecuteNonQuery()
 
-            auditoria.InsertarMovimiento("Caja - Egreso", "CAJA Nro.: " & sentfuncion.Descripcion_Tabla("NUMEROCAJA", "CAJA", "NUMCAJA", numcaja, codempresa).ToString, "Concepto: " & sentfuncion.Descripcion_Tabla("DESTIPOEGRESO", "TIPOEGRESO", "CODTIPOEGRESO", codtipoegreso, codempresa).ToString, codEgreso, sentfuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", codmoneda, codempresa).ToString, cotizacion1, cotizacion2, fechamovimiento, fechamovimiento, observacion, importe, "", CByte(0), CByte(0), CByte(1), codusuario, codempresa, cmdTmp)
+            auditoria.InsertarMovimiento("Caja - Egreso", "CAJA Nro.: " & sentfuncion.Descripcion_Tabla("NUMEROCAJA", "CAJA", "NUMCAJA", numcaja, codempresa), "Concepto: " & sentfuncion.Descripcion_Tabla("DESTIPOEGRESO", "TIPOEGRESO", "CODTIPOEGRESO", codtipoegreso, codempresa), codEgreso, sentfuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", codmoneda, codempresa), cotizacion1, cotizacion2, fechamovimiento, fechamovimiento, observacion, importe, "", 0, 0, 1, codusuario, codempresa, cmdTmp)
             ' idingreso keeps the key of the ingreso deleted above, so this audit entry names that
             ' row.
-            auditoria.InsertarMovimiento("Caja - Ingreso", "CAJA Nro.: " & sentfuncion.Descripcion_Tabla("NUMEROCAJA", "CAJA", "NUMCAJA", numcaja, codempresa).ToString, "Concepto: " & sentfuncion.Descripcion_Tabla("DESTIPOEGRESO", "TIPOEGRESO", "CODTIPOEGRESO", codtipoegreso, codempresa).ToString, idingreso, sentfuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", codmoneda, codempresa).ToString, cotizacion1, cotizacion2, fechamovimiento, fechamovimiento, observacionauto, importe, "", CByte(0), CByte(0), CByte(1), codusuario, codempresa, cmdTmp)
+            auditoria.InsertarMovimiento("Caja - Ingreso", "CAJA Nro.: " & sentfuncion.Descripcion_Tabla("NUMEROCAJA", "CAJA", "NUMCAJA", numcaja, codempresa), "Concepto: " & sentfuncion.Descripcion_Tabla("DESTIPOEGRESO", "TIPOEGRESO", "CODTIPOEGRESO", codtipoegreso, codempresa), idingreso, sentfuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", codmoneda, codempresa), cotizacion1, cotizacion2, fechamovimiento, fechamovimiento, observacionauto, importe, "", 0, 0, 1, codusuario, codempresa, cmdTmp)
 
             'para que ejecute las peticiones en la base
             myTrans.Commit()

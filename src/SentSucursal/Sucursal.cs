@@ -59,7 +59,6 @@ namespace SentSucursal
 			if (codzona == null) codzona = "NULL";
 
 			if (Conversion.Val(numcasa) == 0) numcasa = " NULL ";
-			if (Conversion.Val(numcasa) == 0) numcasa = " NULL ";
 			if (string.IsNullOrEmpty(numcasa)) numcasa = " NULL ";
 			if (Conversion.Val(ciudadset) == 0) ciudadset = "NULL";
 
@@ -106,7 +105,6 @@ namespace SentSucursal
 
 			if (codzona == null) codzona = "NULL";
 
-			if (Conversion.Val(numcasa) == 0) numcasa = " NULL ";
 			if (Conversion.Val(numcasa) == 0) numcasa = " NULL ";
 			if (string.IsNullOrEmpty(numcasa)) numcasa = " NULL ";
 			if (Conversion.Val(ciudadset) == 0) ciudadset = "NULL";
@@ -178,7 +176,7 @@ namespace SentSucursal
 			dtCodigo.Rows.Clear();
 			ser.Abrir(ref sqlc);
 			sql = "";
-			sql = "SELECT CODSUCURSAL FROM SUCURSAL WHERE CODEMPRESA = " + Conversions.ToString(codigo) + "" + "";
+			sql = "SELECT CODSUCURSAL FROM SUCURSAL WHERE CODEMPRESA = " + Conversions.ToString(codigo) + "";
 			try
 			{
 				cmd.Connection = sqlc; cmd.CommandText = sql; da = new SqlDataAdapter(cmd); da.Fill(dtCodigo);

@@ -118,7 +118,7 @@ namespace SentTipoTarjeta
                 cmd1.ExecuteNonQuery();
                 cmd1.Parameters.Clear();
                 auditoria.InsertarTabla("TipoTarjeta", numtipotarje, destarjeta, 1, 0, 0, 
-                (long)(Convert.ToInt64(codUsuario)), Conversions.ToLong(codEmpresa), cmd1);
+                codUsuario, Conversions.ToLong(codEmpresa), cmd1);
                 myTrans.Commit();
                 retorno=codtarjeta;
             }
@@ -271,7 +271,7 @@ namespace SentTipoTarjeta
                 cmd1.Parameters.Clear();
 
                 auditoria.InsertarTabla("TipoTarjeta", numtipotarje, destarjeta, 0, 1, 0, 
-                (long)codUsuario, codempresa, cmd1);
+                codUsuario, codempresa, cmd1);
 
                 myTrans.Commit();
                 retorno=true;
