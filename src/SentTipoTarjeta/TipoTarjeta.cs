@@ -130,7 +130,7 @@ namespace SentTipoTarjeta
                     myTrans.Rollback("TipoTarjetaInsertar");
                     retorno=0;
                 }
-                catch (SqlException exec)
+                catch (SqlException)
                 {
                     if(!(myTrans.Connection == null))
                     {
@@ -191,7 +191,7 @@ namespace SentTipoTarjeta
                     myTrans.Rollback("EliminarTipoTarjeta");
                     retorno=false;
                 }
-                catch (SqlException exec)
+                catch (SqlException)
                 {
                     if(!(myTrans.Connection == null))
                     {
@@ -284,7 +284,7 @@ namespace SentTipoTarjeta
                     myTrans.Rollback("TipoTarjetaModificar");
                     retorno=false;
                 }
-                catch (SqlException exec)
+                catch (SqlException)
                 {
                     if(!(myTrans.Connection == null))
                     {
